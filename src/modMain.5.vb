@@ -1,0 +1,447 @@
+Option Compare Text
+
+Imports System.Data.SqlClient
+Imports AllaNia.LegalsReview
+Imports ConversionStorage
+Imports ConversionStorage.Domain.Factories
+
+Partial Module modMain
+
+#Region "LEGALS"
+    ''' <summary>
+    ''' Converts one source row into one or more legal rows for its document. A failure ends this
+    ''' row's conversion but not the run.
+    ''' </summary>
+    Sub ProcessLegalRecords(dataReader As Object, sqlDestConnection As SqlConnection, status As Status)
+
+        Dim validDocID As Integer = 0
+        Dim currentDocNumber As String = String.Empty
+        Dim legal As Domain.Legal
+        Dim exceptionLog As Domain.ConversionLog = New Domain.ConversionLog With {.ConversionSection = GlobalMethods.ConversionSections.Legals.ToString}
+        Dim conversionLogs As New List(Of Domain.ConversionLog)
+        Dim logWriter As New ConversionLogWriter(GlobalMethods.ConversionSections.Legals)
+
+
+        Try
+
+            currentDocNumber = GlobalMethods.GetDataField(dataReader, legalDocKeyField)
+            status.UpdateStatus("Converting legals for doc# " & currentDocNumber, False)
+            exceptionLog.DocID = validDocID
+            exceptionLog.DocNumber = currentDocNumber
+
+
+            ' The lookup runs after exceptionLog.DocID was set, so that log keeps DocID 0. A DocID
+            ' of zero or less skips the row without storing a legal or a log.
+            validDocID = GlobalMethods.GetDocID(sqlDestConnection, currentDocNumber)
+
+            If validDocID > 0 Then
+
+                Dim seeRecord As String = ""
+                Dim bldg As String = ""
+                Dim firstTract As String = GlobalMethods.GetDataField(dataReader, tract1Field)
+                Dim secTract As String = GlobalMethods.GetDataField(dataReader, tract2Field)
+
+                ' Under Option Compare Text this = test ignores case. The Contains, Replace and
+                ' Equals calls below are case-sensitive.
+                If secTract = "SEE RECORD" Then
+                    seeRecord = secTract
+                    secTract = ""
+                End If
+
+                Dim block As String = ""
+
+                ' Unit values go to block (custom2) and tract values to firstTract (custom1). The
+                ' UNIT test runs first, so "UNIT-4" gives block "4" before the "U-" branch is
+                ' tried.
+                If firstTract.Contains("UNIT") Then
+                    block = firstTract.Replace("UNIT-", "").Replace("UNIT", "").Trim()
+                    firstTract = ""
+                ElseIf firstTract.StartsWith("U-") Or firstTract.StartsWith("UN-") Then
+                    ' Example: "U-5 TR-3" gives block "5" and firstTract "3".
+                    block = firstTract.Substring(firstTract.IndexOf("-") + 1)
+                    If block.Contains("TR") Then
+                        If block.Contains("TR-") Then
+                            secTract = block.Substring(block.IndexOf("TR-") + 3).Trim()
+                            block = block.Substring(0, block.IndexOf("TR-")).Replace(",", "").Trim
+                        Else
+
+                            secTract = block.Substring(block.IndexOf("TR") + 2).Trim()
+                            block = block.Substring(0, block.IndexOf("TR")).Replace(",", "").Trim
+                        End If
+
+                        firstTract = secTract
+                        secTract = ""
+
+                    End If
+                ElseIf firstTract.StartsWith("TR-") And firstTract.Contains("UN-") Then
+                    ' Example: "TR-3,UN-5" gives block "5" and firstTract "3".
+                    block = firstTract.Substring(firstTract.IndexOf("UN-") + 3).Trim()
+                    firstTract = firstTract.Substring(3).Trim()
+                    firstTract = firstTract.Substring(0, firstTract.IndexOf("UN-")).Replace(",", "").Trim()
+                ElseIf firstTract.Contains("TR") Then
+                    firstTract = firstTract.Replace("TR.", "").Replace("TR-", "").Replace("TR", "").Trim()
+                End If
+
+                ' Falls back to the second tract when the first field held only a unit or was
+                ' empty.
+                If String.IsNullOrEmpty(firstTract) And Not String.IsNullOrEmpty(secTract) Then
+                    firstTract = secTract
+                End If
+
+
+                Dim lotBlock1 = GlobalMethods.GetDataField(dataReader, legalLotField)
+                ' The lot field may carry a building, unit or tract instead of a lot. The value is
+                ' moved out and the field cleared so it is not stored as a lot. A tract is taken
+                ' only when none was found earlier.
+                If lotBlock1.contains("BLDG") Then
+                    bldg = lotBlock1.trim()
+                    lotBlock1 = ""
+                ElseIf lotBlock1.contains("UNIT") Then
+                    block = lotBlock1.replace("UNIT", "").trim()
+                    lotBlock1 = ""
+                ElseIf lotBlock1.contains("TR") Then
+                    If String.IsNullOrEmpty(firstTract) Then
+                        firstTract = lotBlock1.replace("TR.", "").replace("TR-", "").replace("TR", "").trim()
+                        lotBlock1 = ""
+                    End If
+                End If
+
+                ' "BLK" is stripped before the tests below. A UNIT found here replaces any block
+                ' set from the tract or lot fields.
+                Dim lotBlock2 = GlobalMethods.GetDataField(dataReader, legalBlockField).replace("BLK", "")
+
+                If lotBlock2.contains("BLDG") Then
+                    bldg = lotBlock2.trim()
+                    lotBlock2 = ""
+                ElseIf lotBlock2.contains("UNIT") Then
+                    block = lotBlock2.replace("UNIT", "").replace("-", "").trim()
+                    lotBlock2 = ""
+                ElseIf lotBlock2.contains("TR") Then
+                    If String.IsNullOrEmpty(firstTract) Then
+                        firstTract = lotBlock2.replace("TR.", "").replace("TR-", "").replace("TR", "").trim()
+                        lotBlock2 = ""
+                    End If
+                End If
+
+                Dim section As String = GlobalMethods.GetDataField(dataReader, legalSecField)
+                If section.Contains("TR") Then
+                    If String.IsNullOrEmpty(firstTract) Then
+                        firstTract = section.Replace("TR.", "").Replace("TR-", "").Replace("TR", "").Trim()
+                        section = ""
+                    End If
+                End If
+
+                ' Declaring one slot and then resizing to -1 leaves an empty array. Each append
+                ' below grows it by one.
+                Dim lot(0) As String
+                ReDim Preserve lot(-1)
+
+                If lotBlock1 = "SEE RECORD" Then
+                    seeRecord = lotBlock1
+                    lotBlock1 = ""
+
+                    'add lot1 to the lot array
+                    ReDim Preserve lot(lot.Length)
+                    ' Adds one empty lot so the storing loops still run once for this row.
+                    lot(lot.Length - 1) = lotBlock1
+                Else
+                    If Not String.IsNullOrEmpty(lotBlock1) And (lotBlock1.contains(",") Or lotBlock1.contains("&") Or lotBlock1.contains(" ")) Then
+                        Dim tmpLotArray() As String
+
+                        ' Only the first separator found is used, in the order comma, ampersand,
+                        ' space. "1, 2 & 3" yields "1" and "2 & 3".
+                        If lotBlock1.contains(",") Then
+                            tmpLotArray = lotBlock1.Split(",")
+                        ElseIf lotBlock1.contains("&") Then
+                            tmpLotArray = lotBlock1.Split("&")
+                        Else
+                            tmpLotArray = lotBlock1.Split(" ")
+                        End If
+
+                        ' Blank pieces are dropped. If every piece is blank, lot stays empty and
+                        ' no legal is stored for this row.
+                        For Each l In tmpLotArray
+                            Dim myLot As String = l.Trim()
+                            If Not String.IsNullOrEmpty(myLot) Then
+                                ReDim Preserve lot(lot.Length)
+                                lot(lot.Length - 1) = myLot
+                            End If
+                        Next
+                    Else
+                        ReDim Preserve lot(lot.Length)
+                        lot(lot.Length - 1) = lotBlock1
+                    End If
+                End If
+
+                Dim foundPart As Boolean = False
+
+                If lotBlock2.Contains("-P") Or lotBlock2.Contains("PT") Or lotBlock2.StartsWith("PTS") Then
+                    ' "-PT OF" is removed before "-PT" so " OF" is not left behind.
+                    lotBlock2 = lotBlock2.Replace("-PT OF", "").Replace("-PT", "").Replace("-PTS", "").Replace("-P", "")
+                    lotBlock2 = lotBlock2.Replace(" PTS", "").Replace(" PTS OF", "").Replace("PTS", "").Replace("PT", "")
+                    lotBlock2 = lotBlock2.Trim()
+                    foundPart = True
+
+                End If
+
+                Dim block1(0) As String
+                ReDim Preserve block1(-1)
+
+                ' Ampersands become commas here, so the comma split handles them.
+                lotBlock2 = lotBlock2.Replace("&", ",")
+                If lotBlock2 = "SEE RECORD" Then
+                    seeRecord = lotBlock2
+                    lotBlock2 = ""
+
+                    'add section to section array
+                    ReDim Preserve block1(block1.Length)
+                    block1(block1.Length - 1) = lotBlock2
+                Else
+                    If Not String.IsNullOrEmpty(lotBlock2) And (lotBlock2.contains(",") Or lotBlock2.contains("-") Or lotBlock2.contains(" ")) Then
+                        Dim tmpblockArray() As String
+
+                        If lotBlock2.contains(",") Then
+                            tmpblockArray = lotBlock2.Split(",")
+                        ElseIf lotBlock2.contains("&") Then
+                            tmpblockArray = lotBlock2.Split("&")
+                        Else
+                            tmpblockArray = lotBlock2.Split(" ")
+                        End If
+
+
+                        For Each b In tmpblockArray
+                            Dim myBlock As String = b.Trim()
+                            If Not String.IsNullOrEmpty(myBlock) Then
+                                If myBlock.Contains("-") Then
+                                    ' A numeric pair expands inclusively: "3-5" adds 3, 4 and 5. A
+                                    ' reversed pair such as "5-3" adds nothing. Anything other
+                                    ' than exactly two parts, such as "1-2-3", is kept as written.
+                                    Dim tmpBlocklot() As String = myBlock.Split("-")
+                                    If tmpBlocklot.Length = 2 Then
+                                        Dim sBlock As String = tmpBlocklot(0)
+                                        Dim eBlock As String = tmpBlocklot(1)
+                                        If IsNumeric(sBlock) And IsNumeric(eBlock) Then
+                                            Dim sB As Integer = Integer.Parse(sBlock)
+                                            Dim eB As Integer = Integer.Parse(eBlock)
+
+                                            For i As Integer = sB To eB
+                                                ReDim Preserve block1(block1.Length)
+                                                block1(block1.Length - 1) = i.ToString
+                                            Next
+                                        Else
+                                            ReDim Preserve block1(block1.Length)
+                                            block1(block1.Length - 1) = myBlock
+                                        End If
+                                    Else
+                                        ReDim Preserve block1(block1.Length)
+                                        block1(block1.Length - 1) = myBlock
+                                    End If
+
+                                Else
+                                    ReDim Preserve block1(block1.Length)
+                                    block1(block1.Length - 1) = myBlock
+                                End If
+                            End If
+                        Next
+
+                    Else
+                        'add section to section array
+                        ReDim Preserve block1(block1.Length)
+                        block1(block1.Length - 1) = lotBlock2
+                    End If
+                End If
+
+
+                If section.Contains("-P") Or section.Contains("PT") Or section.StartsWith("PTS") Then
+                    section = section.Replace("-PT OF", "").Replace("-PT", "").Replace("-PTS", "").Replace("-P", "")
+                    section = section.Replace(" PTS", "").Replace(" PTS OF", "").Replace("PTS", "").Replace("PT", "")
+                    section = section.Trim()
+                    foundPart = True
+
+                End If
+
+                Dim tempSec(0) As String
+                ReDim Preserve tempSec(-1)
+
+                ' M, ampersand and period become list separators, and "=" becomes a range dash.
+                ' "1=3" becomes "1-3" and expands to 1, 2 and 3. "1M2" becomes "1,2".
+                section = section.Replace("M", ",").Replace("&", ",").Replace(".", ",").Replace("=", "-").Replace("--", "-")
+                If section.Equals("SEE RECORD") Then
+                    seeRecord = section
+                    section = ""
+
+                    'add section to section array
+                    ReDim Preserve tempSec(tempSec.Length)
+                    ' Adds one empty section so the storing loops still run.
+                    tempSec(tempSec.Length - 1) = section
+                Else
+                    If Not String.IsNullOrEmpty(section) And (section.Contains(",") Or section.Contains("-") Or section.Contains(" ")) Then
+                        Dim tmpSection() As String
+
+                        If section.Contains(",") Then
+                            tmpSection = section.Split(",")
+                        Else
+                            ' Sections split on comma, else space. A lone range such as "4-6" is
+                            ' one piece and is expanded below.
+                            tmpSection = section.Split(" ")
+                        End If
+
+                        For Each s In tmpSection
+                            Dim mySection As String = s.Trim()
+                            If Not String.IsNullOrEmpty(mySection) Then
+                                If mySection.Contains("-") Then
+                                    Dim tmpSec() As String = mySection.Split("-")
+                                    If tmpSec.Length = 2 Then
+                                        Dim sSec As String = tmpSec(0)
+                                        Dim eSec As String = tmpSec(1)
+                                        If IsNumeric(sSec) And IsNumeric(eSec) Then
+                                            Dim tmpValue1 As Integer = Integer.Parse(sSec)
+                                            Dim tmpValue2 As Integer = Integer.Parse(eSec)
+
+                                            For i As Integer = tmpValue1 To tmpValue2
+                                                ReDim Preserve tempSec(tempSec.Length)
+                                                tempSec(tempSec.Length - 1) = i.ToString
+                                            Next
+                                        Else
+                                            ReDim Preserve tempSec(tempSec.Length)
+                                            tempSec(tempSec.Length - 1) = mySection
+                                        End If
+                                    Else
+                                        ReDim Preserve tempSec(tempSec.Length)
+                                        tempSec(tempSec.Length - 1) = mySection
+                                    End If
+
+                                Else
+                                    ReDim Preserve tempSec(tempSec.Length)
+                                    tempSec(tempSec.Length - 1) = mySection
+                                End If
+
+                            End If
+                        Next
+
+                    Else
+                        'add section to section array
+                        ReDim Preserve tempSec(tempSec.Length)
+                        tempSec(tempSec.Length - 1) = section
+                    End If
+                End If
+
+
+                Dim subdivision As String = GlobalMethods.GetDataField(dataReader, legalSubdivisionField)
+                ' seeRecord holds the marker from whichever field matched last. It is stored once
+                ' as a note.
+                If subdivision.Equals("SEE RECORD") Then
+                    seeRecord = subdivision
+                    subdivision = ""
+                End If
+
+                Dim twp As String = GlobalMethods.GetDataField(dataReader, legalTwpField)
+                If twp.Equals("SEE RECORD") Then
+                    seeRecord = twp
+                    twp = ""
+                End If
+
+                Dim validator As New LegalsValidator
+                validator.setDocID(validDocID)
+                validator.setCityID(0)
+
+
+                If Not String.IsNullOrEmpty(subdivision) Then
+                    ' An unknown subdivision is created and then looked up again to get its new
+                    ' ID. The creation is logged with type Exception so it appears in the
+                    ' conversion log.
+                    Dim subID As Integer = GlobalMethods.GetSubIDByName(sqlDestConnection, subdivision)
+                    If subID = 0 Then
+                        'create them
+                        Dim subValidator As New SubdivisionsValidator
+                        subValidator.setSubdivisionName(subdivision, True, conversionLogs, exceptionLog)
+                        subValidator.setCityID(0)
+                        Dim mySub As Domain.Subdivision = subValidator.Validate()
+                        InsertSubdivision(mySub)
+
+                        subID = GlobalMethods.GetSubIDByName(sqlDestConnection, subdivision)
+                        Dim log As New Domain.ConversionLog With {
+                            .DocID = validDocID,
+                            .DocNumber = currentDocNumber,
+                            .OriginalValue = String.Empty,
+                            .NewValue = subdivision,
+                            .Exception = "",
+                            .InnerException = String.Empty,
+                            .Comment = "New Subidivsion Added",
+                            .ConversionSection = GlobalMethods.ConversionSections.Legals.ToString,
+                            .Type = GlobalMethods.EventType.Exception.ToString
+                            }
+                        conversionLogs.Add(log)
+
+                    End If
+                    ' If the second lookup still returns 0, no subdivision ID is set on the legal.
+                    If subID > 0 Then
+                        validator.setSubdivisionID(subID)
+                    End If
+                End If
+
+                validator.setTwp(twp, conversionLogs, exceptionLog)
+                validator.setRange(GlobalMethods.GetDataField(dataReader, legalRgeField), conversionLogs, exceptionLog)
+                validator.setCustom1(firstTract, conversionLogs, exceptionLog)
+                validator.setCustom2(block, conversionLogs, exceptionLog)
+                validator.setCustom3(GlobalMethods.GetDataField(dataReader, legal3Field), conversionLogs, exceptionLog)
+                validator.setNotes(bldg)
+                validator.setNotes(seeRecord)
+                validator.setNotes(GlobalMethods.GetDataField(dataReader, legalNotesField))
+                validator.setPage(GlobalMethods.GetDataFieldAsInteger(dataReader, legalPageField, conversionLogs, exceptionLog))
+
+                ' One legal is stored per section × block × lot combination. Sections "1-2", block
+                ' "3" and lots "4,5" give 2 × 1 × 2 = 4 legals. The same validator is reused, so
+                ' values set before the loop apply to every combination.
+                For Each s In tempSec
+                    For Each b In block1
+                        For Each l In lot
+                            validator.setLot(l, conversionLogs, exceptionLog)
+                            validator.setBlock(b, conversionLogs, exceptionLog)
+                            validator.setSection(s, conversionLogs, exceptionLog)
+
+                            If Not String.IsNullOrWhiteSpace(legalSortOrderField) Then
+
+                                ' With a sort field configured, every combination from this row
+                                ' gets the same sort value from the source.
+                                validator.setLegalSort(GlobalMethods.GetDataFieldAsInteger(dataReader, legalSortOrderField, conversionLogs, exceptionLog))
+
+                            Else
+
+                                ' The lookup runs per combination, so successive legals for a
+                                ' document get increasing numbers only if each stored legal is
+                                ' visible to the next lookup.
+                                Dim legalSort As Integer = GlobalMethods.getLegalSort(sqlDestConnection, validDocID)
+                                validator.setLegalSort(legalSort + 1)
+
+                            End If
+
+                            legal = validator.Validate
+
+                            ConversionStorage.DataController.legals.StoreLegal(legal)
+
+                        Next
+                    Next
+                Next
+
+            End If
+
+
+        Catch ex As Exception
+            ' An exception stops the remaining combinations. Legals already stored for this row
+            ' stay stored.
+            ConversionLogWriter.LogException(validDocID, currentDocNumber, GlobalMethods.ConversionSections.Legals, "Exception occurred while writing legal record", ex, GlobalMethods.EventType.Exception)
+        End Try
+
+
+        ' Runs after the Try so entries collected before a failure are still written.
+        If conversionLogs.Any() Then
+            ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(conversionLogs)
+            conversionLogs.Clear()
+        End If
+
+    End Sub
+
+#End Region
+
+End Module
