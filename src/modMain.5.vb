@@ -7,7 +7,143 @@ Imports ConversionStorage.Domain.Factories
 
 Partial Module modMain
 
+#Region "PARTIES"
+    ''' <summary>
+    ''' Reads every row of a section's source table and hands it to rowStep, the way
+    ''' ConvertRelatedDocs does: the command objects follow the provider radio (OLE DB or ODBC),
+    ''' the status total comes from COUNT(*) or a filled data table (chkDataTable; always COUNT(*)
+    ''' when network deployed), and the loop stops once the Cancel box is ticked. Both
+    ''' connections stay open for the caller.
+    ''' </summary>
+    Public Sub ConvertSourceRows(conSrc As Object, tableName As String, rowStep As Action(Of Object, Status))
+        Dim dt As New DataTable
+        Dim accessCommand As Object
+        Dim accessCommand2 As Object
+        Dim dataAdapter As Object
+        Dim totalRecords As Integer = 0
+
+        If frmMain.radDb.Checked Then
+            accessCommand = New OleDb.OleDbCommand
+            accessCommand2 = New OleDb.OleDbCommand
+            dataAdapter = New OleDb.OleDbDataAdapter
+        Else
+            accessCommand = New Odbc.OdbcCommand
+            accessCommand2 = New Odbc.OdbcCommand
+            dataAdapter = New Odbc.OdbcDataAdapter
+        End If
+
+        accessCommand.Connection = conSrc
+        accessCommand2.Connection = conSrc
+        accessCommand.CommandText = "SELECT * FROM " & tableName
+
+        If (System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed) Or Not frmMain.chkDataTable.Checked Then
+            accessCommand2.CommandText = "SELECT COUNT(*) FROM " & tableName
+            totalRecords = Val(accessCommand2.ExecuteScalar & "")
+        Else
+            dataAdapter.SelectCommand = accessCommand
+            dataAdapter.SelectCommand.CommandTimeout = 0
+            dataAdapter.Fill(dt)
+            totalRecords = dt.Rows.Count
+        End If
+        Dim status As New Status(totalRecords)
+
+        Dim dataReader As Object = accessCommand.ExecuteReader()
+        While dataReader.Read And Not frmMain.CheckBoxCancel.Checked
+            status.incrementCount()
+            rowStep(dataReader, status)
+        End While
+        dataReader.Close()
+
+        accessCommand.Dispose()
+        accessCommand2.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' Converts the grantors table and then the grantees table (a table setting left empty is
+    ''' skipped). An empty name field setting falls back to sPartyNameField, an empty type to
+    ''' "Grantor" or "Grantee".
+    ''' </summary>
+    Public Sub ConvertParties(conSrc As Object, sqlDestConnection As SqlConnection)
+        Dim grantorName As String = If(String.IsNullOrEmpty(sGrantorNameField), sPartyNameField, sGrantorNameField)
+        Dim granteeName As String = If(String.IsNullOrEmpty(sGranteeNameField), sPartyNameField, sGranteeNameField)
+        Dim grantorType As String = If(String.IsNullOrEmpty(sGrantorType), "Grantor", sGrantorType)
+        Dim granteeType As String = If(String.IsNullOrEmpty(sGranteeType), "Grantee", sGranteeType)
+
+        If Not String.IsNullOrEmpty(grantorsTable) Then
+            ConvertSourceRows(conSrc, grantorsTable, Sub(row, status) ProcessPartyRecords(row, sqlDestConnection, status, grantorName, grantorType))
+        End If
+        If Not String.IsNullOrEmpty(granteesTable) Then
+            ConvertSourceRows(conSrc, granteesTable, Sub(row, status) ProcessPartyRecords(row, sqlDestConnection, status, granteeName, granteeType))
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Stores one source row's name as a party of the document with its number. Empty names are
+    ''' skipped; a number with no document, a cut name and any failure are logged, and the run goes
+    ''' on. Sort comes from sPartySortField when set, else it is the next number among the
+    ''' document's parties of this type.
+    ''' </summary>
+    Sub ProcessPartyRecords(dataReader As Object, sqlDestConnection As SqlConnection, status As Status, nameField As String, partyType As String)
+        Dim docID As Integer = 0
+        Dim docNumber As String = String.Empty
+        Dim name As String = String.Empty
+        Dim conversionLogs As New List(Of Domain.ConversionLog)
+        Dim exceptionLog As New Domain.ConversionLog With {.ConversionSection = GlobalMethods.ConversionSections.Parties.ToString}
+
+        Try
+            docNumber = GlobalMethods.GetDataField(dataReader, sPartyDocKeyField)
+            name = GlobalMethods.GetDataField(dataReader, nameField).Trim()
+            status.UpdateStatus("Converting parties for doc# " & docNumber, False)
+            exceptionLog.DocNumber = docNumber
+
+            If Not String.IsNullOrEmpty(name) Then
+                docID = GlobalMethods.GetDocID(sqlDestConnection, docNumber)
+                exceptionLog.DocID = docID
+
+                If docID > 0 Then
+                    name = FieldLength.Cut(name, 255, "Party Name", GlobalMethods.ConversionSections.Parties, conversionLogs, exceptionLog)
+
+                    Dim cmd As New SqlCommand("SELECT COUNT(*) FROM Parties WHERE DocID = @DocID AND PartyType = @PartyType", sqlDestConnection)
+                    cmd.Parameters.AddWithValue("@DocID", docID)
+                    cmd.Parameters.AddWithValue("@PartyType", partyType)
+                    Dim sort As Integer
+                    If Not String.IsNullOrWhiteSpace(sPartySortField) Then
+                        sort = GlobalMethods.GetDataFieldAsInteger(dataReader, sPartySortField, conversionLogs, exceptionLog)
+                    Else
+                        sort = CInt(cmd.ExecuteScalar()) + 1
+                    End If
+
+                    cmd.CommandText = "INSERT INTO Parties (DocID, PartyType, Name, Sort) VALUES (@DocID, @PartyType, @Name, @Sort)"
+                    cmd.Parameters.AddWithValue("@Name", name)
+                    cmd.Parameters.AddWithValue("@Sort", sort)
+                    cmd.ExecuteNonQuery()
+                    cmd.Dispose()
+                Else
+                    GlobalMethods.WriteConversionLog(0, docNumber, name, String.Empty, "No document found for doc# " & docNumber, String.Empty, "Unable to find document for " & partyType,
+                                                     GlobalMethods.ConversionSections.Parties.ToString, GlobalMethods.EventType.Invalid_Entry.ToString)
+                End If
+            End If
+
+        Catch ex As Exception
+            GlobalMethods.WriteConversionLog(docID, docNumber, name, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty),
+                                             "Exception occurred writing party record", GlobalMethods.ConversionSections.Parties.ToString, GlobalMethods.EventType.Exception.ToString)
+        End Try
+
+        If conversionLogs.Any() Then
+            ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(conversionLogs)
+        End If
+    End Sub
+
+#End Region
+
 #Region "LEGALS"
+    ''' <summary>
+    ''' Reads legalsTable and hands each row to ProcessLegalRecords.
+    ''' </summary>
+    Public Sub ConvertLegals(conSrc As Object, sqlDestConnection As SqlConnection)
+        ConvertSourceRows(conSrc, legalsTable, Sub(row, status) ProcessLegalRecords(row, sqlDestConnection, status))
+    End Sub
+
     ''' <summary>
     ''' Converts one source row into one or more legal rows for its document. A failure ends this
     ''' row's conversion but not the run.

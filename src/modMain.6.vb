@@ -551,6 +551,70 @@ Partial Module modMain
 
     End Sub
 
+    ''' <summary>
+    ''' Handles one image row: the file sImagelocation1Field\sImageFileField under srcFolder is
+    ''' copied or moved (copySplitImages, as copyMove says) to the same relative path under
+    ''' destFolder, and an Images row with its path under resource_path ("Images\...") is stored
+    ''' for the document with the number in sImageDocumentNumField. The page comes from
+    ''' sImagePageNumberField, else it follows the document's last image. A row without a document
+    ''' or with a missing file is logged; a missing file also sets mWarning. The logs are stored
+    ''' and cleared per row, as ProcessDocumentRecords does with its shared list.
+    ''' </summary>
+    Public Sub ProcessImages(ByVal dataReader As Object, ByVal sqlDestConnection As SqlConnection, ByVal cmdDest As SqlCommand, ByVal srcFolder As String, ByVal destFolder As String, ByVal copyMove As GlobalMethods.CopyOrMoveImage, ByVal logs As List(Of ConversionStorage.Domain.ConversionLog))
+        Dim docNumber As String = String.Empty
+        Dim docID As Integer = 0
+        Dim relPath As String = String.Empty
+        Dim logTemplate As New ConversionStorage.Domain.ConversionLog With {.ConversionSection = GlobalMethods.ConversionSections.Images.ToString}
+        Dim comment As String = String.Empty
+
+        Try
+            docNumber = GlobalMethods.GetDataField(dataReader, sImageDocumentNumField)
+            logTemplate.DocNumber = docNumber
+            relPath = GlobalMethods.GetDataField(dataReader, sImageFileField).Trim("\"c, "/"c)
+            Dim location As String = GlobalMethods.GetDataField(dataReader, sImagelocation1Field).Trim("\"c, "/"c)
+            If Not String.IsNullOrEmpty(location) Then relPath = location & "\" & relPath
+
+            docID = GlobalMethods.GetDocID(sqlDestConnection, docNumber)
+            If docID <= 0 Then
+                comment = "Unable to find document for image"
+            ElseIf Not File.Exists(srcFolder & relPath) Then
+                comment = "Image file not found"
+                frmMain.WriteLogEntry("Missing image file " & srcFolder & relPath)
+                mWarning = True
+            Else
+                Dim destFile As String = destFolder & relPath
+                Directory.CreateDirectory(destFile.Substring(0, destFile.LastIndexOf("\")))
+                copySplitImages(srcFolder & relPath, destFile, copyMove)
+
+                Dim pageNumber As Integer = GlobalMethods.GetDataFieldAsInteger(dataReader, sImagePageNumberField, logs, logTemplate)
+                cmdDest.Parameters.Clear()
+                cmdDest.Parameters.AddWithValue("@DocID", docID)
+                If pageNumber <= 0 Then
+                    cmdDest.CommandText = "SELECT COUNT(*) FROM Images WHERE DocID = @DocID"
+                    pageNumber = CInt(cmdDest.ExecuteScalar()) + 1
+                End If
+                cmdDest.CommandText = "INSERT INTO Images (DocID, PageNumber, FilePath) VALUES (@DocID, @PageNumber, @FilePath)"
+                cmdDest.Parameters.AddWithValue("@PageNumber", pageNumber)
+                cmdDest.Parameters.AddWithValue("@FilePath", "Images\" & relPath)
+                cmdDest.ExecuteNonQuery()
+            End If
+            If comment <> String.Empty Then
+                logs.Add(New ConversionStorage.Domain.ConversionLog With {.DocID = docID, .DocNumber = docNumber, .OriginalValue = srcFolder & relPath, .NewValue = String.Empty,
+                                                                         .Exception = String.Empty, .InnerException = String.Empty, .Comment = comment,
+                                                                         .ConversionSection = logTemplate.ConversionSection, .Type = GlobalMethods.EventType.Invalid_Entry.ToString})
+            End If
+        Catch ex As Exception
+            logs.Add(New ConversionStorage.Domain.ConversionLog With {.DocID = docID, .DocNumber = docNumber, .OriginalValue = srcFolder & relPath, .NewValue = String.Empty,
+                                                                     .Exception = ex.Message, .InnerException = If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty),
+                                                                     .Comment = "Exception occurred converting image", .ConversionSection = logTemplate.ConversionSection, .Type = GlobalMethods.EventType.Exception.ToString})
+        End Try
+
+        If logs.Any Then
+            ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(logs)
+            logs.Clear()
+        End If
+    End Sub
+
 
 #End Region
 

@@ -5,14 +5,16 @@ Namespace Global.ConversionStorage
     Partial Public Class DataController
 
         Public Class Legals
+            ''' <summary>Stores one Legals row.</summary>
             Public Shared Sub StoreLegal(legal As Legal)
-                Throw New NotImplementedException()
+                Insert("Legals", legal)
             End Sub
         End Class
 
         Public Class RelatedDocs
+            ''' <summary>Stores one RelatedDocuments row.</summary>
             Public Shared Sub StoreRelatedDoc(relatedDoc As RelatedDocument)
-                Throw New NotImplementedException()
+                Insert("RelatedDocuments", relatedDoc)
             End Sub
         End Class
     End Class

@@ -89,4 +89,25 @@ Namespace Global.ZENRATOR.Titles.Domain
         Public Property SellerZip As String
         Public Property NoCharge As Boolean
     End Class
+
+    ''' <summary>
+    ''' One row of the TitleLiens table, linked to its title by TitleID.
+    ''' </summary>
+    Public Class TitleLien
+        Public Property ID As Integer
+        Public Property TitleID As Integer
+        Public Property Number As String
+        Public Property Line1 As String
+        Public Property Line2 As String
+        Public Property Line3 As String
+        Public Property Line4 As String
+        Public Property Released As Boolean
+        Public Property ReleaseDateTime As Date?
+        Public Property Notes As String
+        Public Property DocID As Integer?
+        Public Property Amount As Decimal
+        Public Property Pages As Integer
+        Public Property LienHolder As String
+        Public Property NumberOfTitles As Integer?
+    End Class
 End Namespace
