@@ -562,6 +562,28 @@ Partial Module modMain
 
     End Sub
 
+    ''' <summary>
+    ''' Translates a source book type code to the book name stored. This county's book types are
+    ''' stored as they are, trimmed.
+    ''' </summary>
+    Public Function GetBookTypeTranslation(ByVal bookType As String) As String
+        Return (bookType & "").Trim()
+    End Function
+
+    ''' <summary>
+    ''' Inserts the document as a new Documents row and returns the rows inserted, so more than 0
+    ''' means it was stored. A failure is logged and gives 0.
+    ''' </summary>
+    Public Function InsertDocRecord(ByVal sqlDestConnection As SqlConnection, ByVal doc As Document) As Integer
+        Try
+            Return DataController.Insert("Documents", doc, sqlDestConnection)
+        Catch ex As Exception
+            GlobalMethods.WriteConversionLog(0, doc.DocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty),
+                                             "Exception occurred writing document", GlobalMethods.ConversionSections.Documents.ToString(), GlobalMethods.EventType.Exception.ToString())
+            Return 0
+        End Try
+    End Function
+
 #End Region
 
 

@@ -17,6 +17,8 @@ Namespace Global.ConversionStorage.Domain
         Public Property InnerException As String
         Public Property OriginalValue As String
         Public Property NewValue As String
+        Public Property ActionTaken As String
+        Public Property EventTime As Date?
     End Class
 
     ''' <summary>

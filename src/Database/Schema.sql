@@ -38,5 +38,19 @@ CREATE TABLE Legals ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [DocID] int, [
     [Twp] varchar(20), [Range] varchar(20), [Custom1] varchar(50), [Custom2] varchar(50), [Custom3] varchar(50), [Notes] varchar(MAX), [Page] int, [LegalSort] int);
 CREATE TABLE RelatedDocuments ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [DocID] int, [RelatedDocID] int, [RelatedDocNumber] varchar(20), [RelatedBook] varchar(30), [RelatedPage] varchar(10));
 CREATE TABLE Images ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [DocID] int, [PageNumber] int, [FilePath] varchar(255));
+CREATE TABLE Titles ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [Number] varchar(255), [TypeCode] varchar(255), [IssueDate] datetime, [Color1] varchar(255),
+    [Color2] varchar(255), [Make1] varchar(255), [Make2] varchar(255), [Year] int, [Body] varchar(255), [Model] varchar(255), [VIN] varchar(255), [IsNew] bit,
+    [FactoryPrice] decimal(18,2), [PurchaseDate] datetime, [State] varchar(255), [Country] varchar(255), [PriorTitleNumber] varchar(255), [OdometerRead] int,
+    [OdometerFlag] varchar(255), [DamageDisclose] bit, [SalesTaxNumber] varchar(255), [Fee] decimal(18,2), [Branded] varchar(255), [BrandAlpha] varchar(255),
+    [BrandCode] int, [BrandCodeId] int, [VinInspect] bit, [JTWROS] bit, [Notes1] varchar(255), [Notes2] varchar(255), [Notes3] varchar(255), [Released] bit,
+    [ReleasedDateTime] datetime, [Weight] int, [Cancelled] bit, [CancelledDateTime] datetime, [CancelledDescription] varchar(255), [EnteredDateTime] datetime,
+    [Paid] bit, [PaidDateTime] datetime, [RefundFlag] varchar(255), [ReceiptID] int, [DuplicateNumber] varchar(255), [InLieuOfNumber] varchar(255),
+    [Trust1] varchar(255), [Trust2] varchar(255), [Trust3] varchar(255), [Trust4] varchar(255), [Comments1] varchar(255), [Comments2] varchar(255),
+    [Comments3] varchar(255), [GUIComments] varchar(MAX), [DocID] int, [ReturnToName] varchar(255), [ReturnToAddress1] varchar(255), [ReturnToAddress2] varchar(255),
+    [ReturnToAddress3] varchar(255), [ReturnToCity] varchar(255), [ReturnToState] varchar(255), [ReturnToZip] varchar(255), [ReturnToPhone] varchar(255),
+    [ReturnedByMail] bit, [ReturnedInPerson] bit, [VesselType] varchar(255), [HullType] varchar(255), [PropType] varchar(255), [EngineType] varchar(255),
+    [PhoneNumber] varchar(255), [OwnerName] varchar(255), [OwnerName2] varchar(255), [OwnerAddress1] varchar(255), [OwnerAddress2] varchar(255),
+    [OwnerCity] varchar(255), [OwnerState] varchar(255), [OwnerZip] varchar(255), [SellerName] varchar(255), [SellerName2] varchar(255), [SellerAddress1] varchar(255),
+    [SellerAddress2] varchar(255), [SellerCity] varchar(255), [SellerState] varchar(255), [SellerZip] varchar(255), [NoCharge] bit);
 CREATE TABLE TitleLiens ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [TitleID] int, [Number] varchar(20), [Line1] varchar(50), [Line2] varchar(50), [Line3] varchar(50), [Line4] varchar(50),
     [Released] bit, [ReleaseDateTime] datetime, [Notes] varchar(MAX), [DocID] int, [Amount] decimal(18,2), [Pages] int, [LienHolder] varchar(100), [NumberOfTitles] int);
