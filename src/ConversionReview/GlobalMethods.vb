@@ -202,7 +202,7 @@ Namespace Global.ConversionReview.Common
 
         ''' <summary>The identity last made in the table.</summary>
         Public Function GetNewRecordID(con As SqlConnection, table As String) As Integer
-            Return ScalarInteger(con, "SELECT IDENT_CURRENT('" & table & "')")
+            Return ScalarInteger(con, "SELECT IDENT_CURRENT(@Table)", "@Table", table)
         End Function
 
         Public Function GetSubIDByName(con As SqlConnection, name As String) As Integer

@@ -64,7 +64,7 @@ Module TSql
         sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", Opts)
         sql = Regex.Replace(sql, "\bLEN\s*\(", "LENGTH(", Opts)
         ' IDENT_CURRENT: the table's last identity, its seed (1) before any row, NULL when there is no such table.
-        sql = Regex.Replace(sql, "\bIDENT_CURRENT\s*\(\s*(\x01\d+\x02)\s*\)",
+        sql = Regex.Replace(sql, "\bIDENT_CURRENT\s*\(\s*(\x01\d+\x02|@\w+)\s*\)",
             "(SELECT CASE WHEN EXISTS (SELECT 1 FROM sqlite_master WHERE type = 'table' AND name = $1 COLLATE NOCASE) " &
             "THEN IFNULL((SELECT seq FROM sqlite_sequence WHERE name = $1 COLLATE NOCASE), 1) END)", Opts)
         sql = Regex.Replace(sql, "\bGETDATE\s*\(\s*\)", "strftime('%Y-%m-%d %H:%M:%f', 'now', 'localtime')", Opts)
