@@ -79,7 +79,7 @@ Namespace LegalsReview
         End Sub
 
         Private Shared Function Cut(value As String, max As Integer, fieldName As String, logs As List(Of ConversionLog), logTemplate As ConversionLog) As String
-            Return FieldLength.Cut(value, max, fieldName, GlobalMethods.ConversionSections.Legals, logs, logTemplate)
+            Return ConversionLogWriter.Truncate(If(value, String.Empty), max, fieldName, logs, logTemplate)
         End Function
 
         ''' <summary>A new Legal from the values set so far.</summary>

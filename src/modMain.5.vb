@@ -101,7 +101,7 @@ Partial Module modMain
                 exceptionLog.DocID = docID
 
                 If docID > 0 Then
-                    name = FieldLength.Cut(name, 255, "Party Name", GlobalMethods.ConversionSections.Parties, conversionLogs, exceptionLog)
+                    name = ConversionLogWriter.Truncate(name, 255, "Party Name", conversionLogs, exceptionLog)
 
                     Dim cmd As New SqlCommand("SELECT COUNT(*) FROM Parties WHERE DocID = @DocID AND PartyType = @PartyType", sqlDestConnection)
                     cmd.Parameters.AddWithValue("@DocID", docID)
