@@ -41,8 +41,8 @@ Public Class ConnectionTests
     Public Sub ConvertWithNoSectionMakesTheConversionTablesOnce()
         Dim database = NewDatabase()
         Dim form = MainForm(database, TempFolder())
-        Check.Equal("Done!", Answer(Sub() form.btnConvert.PerformClick()))
-        Check.Equal("Done!", Answer(Sub() form.btnConvert.PerformClick()))
+        Check.Equal("Done!", Run(form))
+        Check.Equal("Done!", Run(form))
         Check.Equal("yes", Scalar(database, "SELECT OptionValue FROM Options WHERE OptionKey = 'conversion_data_enabled'"))
         Check.Equal(0, Scalar(database, "SELECT COUNT(*) FROM ConvReviewMissingDocsDB"))
         Check.Equal(0, Scalar(database, "SELECT COUNT(*) FROM ConversionKey"))
@@ -66,7 +66,7 @@ Public Class ConnectionTests
         Dim saved = modMain.subdivisionsTable
         modMain.subdivisionsTable = "SourceSubdivisions"
         Try
-            Check.Equal("Done!", Answer(Sub() form.btnConvert.PerformClick()))
+            Check.Equal("Done!", Run(form))
         Finally
             modMain.subdivisionsTable = saved
         End Try

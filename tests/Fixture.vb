@@ -84,6 +84,18 @@ Module Fixture
     End Function
 
     ''' <summary>
+    ''' Ticks the boxes, runs Convert through its button and gives the closing message. mWarning is
+    ''' cleared first: only ConvertImages clears it, so an earlier run's warning would carry over.
+    ''' </summary>
+    Function Run(form As frmMain, ParamArray boxes As CheckBox()) As String
+        ConversionReview.Common.GlobalMethods.mWarning = False
+        For Each box In boxes
+            box.Checked = True
+        Next
+        Return Answer(Sub() form.btnConvert.PerformClick())
+    End Function
+
+    ''' <summary>
     ''' Runs the action and answers the first message box it shows with OK; returns that box's
     ''' text, or Nothing when none was shown.
     ''' </summary>

@@ -23,7 +23,7 @@ Public Class ReportsTests
     ''' <summary>A conversion with no section ticked: it makes the conversion tables and logs its start and end.</summary>
     Private Shared Function ConvertNothing(database As String) As frmMain
         Dim form = MainForm(database, TempFolder())
-        Check.Equal("Done!", Answer(Sub() form.btnConvert.PerformClick()))
+        Check.Equal("Done!", Run(form))
         Return form
     End Function
 

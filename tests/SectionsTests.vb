@@ -6,18 +6,6 @@ Imports AllaNia
 ''' </summary>
 Public Class SectionsTests
 
-    ''' <summary>
-    ''' Ticks the boxes, runs Convert through its button and gives the closing message. mWarning is
-    ''' cleared first: only ConvertImages clears it, so an earlier run's warning would carry over.
-    ''' </summary>
-    Private Shared Function Run(form As frmMain, ParamArray boxes As CheckBox()) As String
-        ConversionReview.Common.GlobalMethods.mWarning = False
-        For Each box In boxes
-            box.Checked = True
-        Next
-        Return Answer(Sub() form.btnConvert.PerformClick())
-    End Function
-
     Private Shared Function Joined(database As String, sql As String) As String
         Return String.Join(" ", Rows(database, sql).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
     End Function

@@ -8,12 +8,6 @@ Public Class StorageTests
 
     Const DocHeader = "RECNUM,FILEDATE,FILETIME,INSTRUMENTDATE,DOCTYPE,BOOKNUM,STARTPAGE,ENDDPAGE,RECFEE,NOTES"
 
-    ''' <summary>Ticks the box, runs Convert through its button and gives the closing message.</summary>
-    Private Shared Function Run(form As frmMain, box As CheckBox) As String
-        box.Checked = True
-        Return Answer(Sub() form.btnConvert.PerformClick())
-    End Function
-
     Private Shared Function LogCount(database As String, where As String) As Integer
         Return CInt(Scalar(database, "SELECT COUNT(*) FROM ConversionLog WHERE " & where))
     End Function
