@@ -24,7 +24,8 @@ Namespace ZENRATORImaging
             End Using
         End Sub
 
-        Private Shared Function NativePath(filePath As String) As String
+        ''' <summary>The path with '\' as the folder separator made native (no change on Windows).</summary>
+        Friend Shared Function NativePath(filePath As String) As String
             Return filePath.Replace("\"c, IO.Path.DirectorySeparatorChar)
         End Function
     End Class

@@ -574,17 +574,19 @@ Partial Module modMain
             Dim location As String = GlobalMethods.GetDataField(dataReader, sImagelocation1Field).Trim("\"c, "/"c)
             If Not String.IsNullOrEmpty(location) Then relPath = location & "\" & relPath
 
+            ' The file system gets native paths: under Mono, MONO_IOMAP maps "\" only in absolute ones.
+            Dim sourceFile As String = TIFFUtility.NativePath(srcFolder & relPath)
             docID = GlobalMethods.GetDocID(sqlDestConnection, docNumber)
             If docID <= 0 Then
                 comment = "Unable to find document for image"
-            ElseIf Not File.Exists(srcFolder & relPath) Then
+            ElseIf Not File.Exists(sourceFile) Then
                 comment = "Image file not found"
                 frmMain.WriteLogEntry("Missing image file " & srcFolder & relPath)
                 mWarning = True
             Else
-                Dim destFile As String = destFolder & relPath
-                Directory.CreateDirectory(destFile.Substring(0, destFile.LastIndexOf("\")))
-                copySplitImages(srcFolder & relPath, destFile, copyMove)
+                Dim destFile As String = TIFFUtility.NativePath(destFolder & relPath)
+                Directory.CreateDirectory(Path.GetDirectoryName(destFile))
+                copySplitImages(sourceFile, destFile, copyMove)
 
                 Dim pageNumber As Integer = GlobalMethods.GetDataFieldAsInteger(dataReader, sImagePageNumberField, logs, logTemplate)
                 cmdDest.Parameters.Clear()

@@ -143,26 +143,35 @@ Public Class SectionsTests
         Check.Equal("a.tif b.tif", String.Join(" ", Directory.GetFiles(src).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f)), "the source keeps only the originals")
     End Sub
 
-    Public Sub ImagesCopyFilesStoreRowsAndWarnOfMissingFiles()
-        Dim database = NewDatabase(), folder = TempFolder(), src = TempFolder(), resources = TempFolder()
-        AddDocuments(database, "5001")
-        Scalar(database, "UPDATE Options SET OptionValue = '" & resources & "' WHERE OptionKey = 'resource_path'")
-        Directory.CreateDirectory(Path.Combine(src, "2015"))
-        File.WriteAllText(Path.Combine(src, "2015", "a.tif"), "A")
-        File.WriteAllText(Path.Combine(src, "2015", "b.tif"), "B")
+    ''' <summary>
+    ''' Copy, then move, with the schema's own relative resource_path ("Resources"), which lies in the
+    ''' program's current folder: a folder of the test's own here.
+    ''' </summary>
+    Public Sub ImagesCopyOrMoveFilesUnderTheRelativeResourcePathAndWarnOfMissingFiles()
+        Dim folder = TempFolder(), home = Environment.CurrentDirectory
         WriteFile(folder, "lrpimg.csv", "RECNUM,FOLDER,FILE,PAGE", "5001,2015,a.tif,1", "5001,2015,b.tif,", "5001,2015,gone.tif,3", "9999,2015,a.tif,1")
         modMain.imagesTable = "lrpimg.csv" : modMain.sImageDocumentNumField = "RECNUM" : modMain.sImagelocation1Field = "FOLDER"
         modMain.sImageFileField = "FILE" : modMain.sImagePageNumberField = "PAGE"
         Try
-            Dim form = MainForm(database, folder)
-            form.txtSrcImages.Text = src
-            Check.Equal("Done, but there were warnings", Run(form, form.chkImages))
+            For Each move In {False, True}
+                Dim database = NewDatabase(), src = TempFolder(), programFolder = TempFolder()
+                AddDocuments(database, "5001")
+                Directory.CreateDirectory(Path.Combine(src, "2015"))
+                File.WriteAllText(Path.Combine(src, "2015", "a.tif"), "A")
+                File.WriteAllText(Path.Combine(src, "2015", "b.tif"), "B")
+                Environment.CurrentDirectory = programFolder
+                Dim form = MainForm(database, folder)
+                form.txtSrcImages.Text = src
+                form.radMove.Checked = move
+                Check.Equal("Done, but there were warnings", Run(form, form.chkImages))
+                Check.Equal("1|Images\2015\a.tif 2|Images\2015\b.tif", Joined(database, "SELECT PageNumber, FilePath FROM Images ORDER BY PageNumber"))
+                Check.Equal("B", File.ReadAllText(Path.Combine(programFolder, "Resources", "Images", "2015", "b.tif")))
+                Check.Equal(Not move, File.Exists(Path.Combine(src, "2015", "b.tif")), "source kept (copy) or gone (move)")
+                Check.Equal("Image file not found|5001 Unable to find document for image|9999", Joined(database, "SELECT Comment, DocNumber FROM ConversionLog WHERE ConversionSection = 'Images' AND Type = 'Invalid_Entry' ORDER BY Comment"))
+            Next
         Finally
+            Environment.CurrentDirectory = home
             modMain.imagesTable = "" : modMain.sImageDocumentNumField = "" : modMain.sImagelocation1Field = "" : modMain.sImageFileField = "" : modMain.sImagePageNumberField = ""
         End Try
-        Check.Equal("1|Images\2015\a.tif 2|Images\2015\b.tif", Joined(database, "SELECT PageNumber, FilePath FROM Images ORDER BY PageNumber"))
-        Check.Equal("B", File.ReadAllText(Path.Combine(resources, "Images", "2015", "b.tif")))
-        Check.IsTrue(File.Exists(Path.Combine(src, "2015", "a.tif")), "copy keeps the source")
-        Check.Equal("Image file not found|5001 Unable to find document for image|9999", Joined(database, "SELECT Comment, DocNumber FROM ConversionLog WHERE ConversionSection = 'Images' AND Type = 'Invalid_Entry' ORDER BY Comment"))
     End Sub
 End Class
