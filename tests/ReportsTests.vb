@@ -78,15 +78,20 @@ Public Class ReportsTests
         Check.Equal("1002|1003|1005|B2|2|1|2015-03-05", String.Join("|", gaps.Rows(0).ItemArray.Take(6)) & "|" & CDate(gaps.Rows(0)(6)).ToString("yyyy-MM-dd"))
     End Sub
 
-    Public Sub DocsWithoutImagesAreRecordedInTheirReviewTable()
+    ''' <summary>Each document without an Images row is logged once, in no table of its own, and the Balancing report counts it.</summary>
+    Public Sub DocsWithoutImagesAreLoggedAndCountedByTheBalancingReport()
         Dim database = NewDatabase()
+        Dim form = ConvertNothing(database)
         Insert(database, "INSERT INTO Documents (DocNumber, DepartmentID) VALUES ('1001', 1)",
                "INSERT INTO Documents (DocNumber, DepartmentID) VALUES ('1002', 1)",
+               "INSERT INTO Documents (DocNumber, DepartmentID) VALUES ('1003', 2)",
                "INSERT INTO Images (DocID, PageNumber, FilePath) VALUES (1, 1, 'a.tif')")
-        Dim form = MainForm(database)
         form.miDocsWithoutImages.PerformClick()
-        form.miDocsWithoutImages.PerformClick()
-        Check.Equal("1002|2", String.Join(" ", Rows(database, "SELECT DocNumber, DocID FROM ConvReviewDocsWithoutImages").Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray))))
+        Check.Equal("1002|2|Document has no images 1003|3|Document has no images", String.Join(" ", Rows(database, "SELECT DocNumber, DocID, Comment FROM ConversionLog " &
+                    "WHERE ConversionSection = 'Images' AND Type = 'Invalid Entry' ORDER BY DocNumber").Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray))))
+        Check.Equal(0, Scalar(database, "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'ConvReviewDocsWithoutImages'"))
+        Dim text = Report(form, form.BalancingReportToolStripMenuItem, "BalancingReport.txt")
+        Check.IsTrue(text.Contains("Images Invalid Entry 2"), text)
     End Sub
 
     Public Sub EmptyDatabaseReportsWriteZeroCounts()

@@ -2,6 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Globalization
 Imports System.IO
 Imports System.Text
+Imports ConversionStorage.Domain
 
 Namespace Global.ConversionReview.Common
 
@@ -110,21 +111,19 @@ Namespace Global.ConversionReview.Common
         End Sub
 
         ''' <summary>
-        ''' Refills the review table ConvReviewDocsWithoutImages with every document that has no
-        ''' row in Images.
+        ''' Stores an Images "Invalid Entry" ConversionLog row for every document that has no row in
+        ''' Images, through the storage helper whose connection the caller set.
         ''' </summary>
         Public Sub FindDocumentsWithoutImages(con As SqlConnection, status As Global.AllaNia.Status)
-            ClearReviewTable(con, "ConvReviewDocsWithoutImages", "[DocNumber] varchar(20), [Book] varchar(30), [Page] varchar(10), [DocID] int, [DepartmentID] int, [RecordingDate] datetime")
-            Dim rows = ReportRows(con, "SELECT d.ID, d.DocNumber, d.DepartmentID, d.Book, d.Page, d.RecordDateTime FROM Documents d " &
-                                       "WHERE NOT EXISTS (SELECT 1 FROM Images i WHERE i.DocID = d.ID) ORDER BY d.DepartmentID, d.DocNumber")
-            For Each r In rows
-                ExecuteReport(con, "INSERT INTO ConvReviewDocsWithoutImages (DocID, DocNumber, DepartmentID, Book, Page, RecordingDate) " &
-                              "VALUES (@DocID, @DocNumber, @DepartmentID, @Book, @Page, @RecordingDate)",
-                              "@DocID", r(0), "@DocNumber", r(1), "@DepartmentID", r(2), "@Book", r(3), "@Page", r(4), "@RecordingDate", r(5))
+            Dim logs As New List(Of ConversionLog)
+            For Each r In ReportRows(con, "SELECT d.ID, d.DocNumber FROM Documents d WHERE NOT EXISTS (SELECT 1 FROM Images i WHERE i.DocID = d.ID) ORDER BY d.DepartmentID, d.DocNumber")
+                logs.Add(New ConversionLog With {.DocID = CInt(r(0)), .DocNumber = r(1) & "", .ConversionSection = ConversionSections.Images.ToString,
+                                                 .Type = EventType.Invalid_Entry.ToString.Replace("_", " "), .Comment = "Document has no images"})
                 status.incrementCount()
                 status.UpdateStatus("Documents without images")
             Next
-            status.UpdateMessage("Documents without images: " & rows.Count, True)
+            ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(logs)
+            status.UpdateMessage("Documents without images: " & logs.Count, True)
         End Sub
 
         ''' <summary>
