@@ -33,10 +33,7 @@ Public Class DocumentsValidator
         If doc.InstrumentID = 0 And code = UNKNOWN_INSTRUMENT_CODE Then
             DataController.Instruments.StoreInstrument(New Instrument With {.Code = code, .Name = "UNKNOWN"})
             doc.InstrumentID = GlobalMethods.GetInstIDByCode(con, code)
-            Using cmd As New SqlCommand("INSERT INTO DeptInstruments (DeptID, InstrumentId) VALUES (1, @InstrumentId)", con)
-                cmd.Parameters.AddWithValue("@InstrumentId", doc.InstrumentID)
-                cmd.ExecuteNonQuery()
-            End Using
+            GlobalMethods.NonQuery(con, "INSERT INTO DeptInstruments (DeptID, InstrumentId) VALUES (1, @InstrumentId)", "@InstrumentId", doc.InstrumentID)
             ConversionLogWriter.logErrorMessages("Instrument Code", GlobalMethods.EventType.Invalid_Entry.ToString.Replace("_", " "), "Unknown Instrument",
                 "The document has no instrument code; the unknown instrument " & code & " was used", String.Empty, "Added to instrument table", logs, logTemplate)
         End If
@@ -148,15 +145,12 @@ Public Class DocumentsValidator
     ''' <summary>The customer with this code; an unknown code is logged and leaves no customer.</summary>
     Public Sub setCustomerID(value As String, con As SqlConnection, logs As List(Of ConversionLog), logTemplate As ConversionLog)
         If String.IsNullOrEmpty(value) Then Return
-        Using cmd As New SqlCommand("SELECT TOP 1 ID FROM Customers WHERE Code = @Code ORDER BY ID", con)
-            cmd.Parameters.AddWithValue("@Code", value)
-            Dim id = cmd.ExecuteScalar()
-            If id Is Nothing OrElse IsDBNull(id) Then
-                logs.Add(ConversionLogWriter.CreateLogEntry(logTemplate, "Unknown customer", Nothing, String.Empty, value, GlobalMethods.EventType.Invalid_Entry))
-            Else
-                doc.CustomerID = CInt(id)
-            End If
-        End Using
+        Dim id = GlobalMethods.ScalarInteger(con, "SELECT TOP 1 ID FROM Customers WHERE Code = @Code ORDER BY ID", "@Code", value)
+        If id = 0 Then
+            logs.Add(ConversionLogWriter.CreateLogEntry(logTemplate, "Unknown customer", Nothing, String.Empty, value, GlobalMethods.EventType.Invalid_Entry))
+        Else
+            doc.CustomerID = id
+        End If
     End Sub
 
     Public Sub setFilingFee(value As Decimal, logs As List(Of ConversionLog), logTemplate As ConversionLog)

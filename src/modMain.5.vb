@@ -103,21 +103,15 @@ Partial Module modMain
                 If docID > 0 Then
                     name = ConversionLogWriter.Truncate(name, 255, "Party Name", conversionLogs, exceptionLog)
 
-                    Dim cmd As New SqlCommand("SELECT COUNT(*) FROM Parties WHERE DocID = @DocID AND PartyType = @PartyType", sqlDestConnection)
-                    cmd.Parameters.AddWithValue("@DocID", docID)
-                    cmd.Parameters.AddWithValue("@PartyType", partyType)
                     Dim sort As Integer
                     If Not String.IsNullOrWhiteSpace(sPartySortField) Then
                         sort = GlobalMethods.GetDataFieldAsInteger(dataReader, sPartySortField, conversionLogs, exceptionLog)
                     Else
-                        sort = CInt(cmd.ExecuteScalar()) + 1
+                        sort = GlobalMethods.ScalarInteger(sqlDestConnection, "SELECT COUNT(*) FROM Parties WHERE DocID = @DocID AND PartyType = @PartyType", "@DocID", docID, "@PartyType", partyType) + 1
                     End If
 
-                    cmd.CommandText = "INSERT INTO Parties (DocID, PartyType, Name, Sort) VALUES (@DocID, @PartyType, @Name, @Sort)"
-                    cmd.Parameters.AddWithValue("@Name", name)
-                    cmd.Parameters.AddWithValue("@Sort", sort)
-                    cmd.ExecuteNonQuery()
-                    cmd.Dispose()
+                    GlobalMethods.NonQuery(sqlDestConnection, "INSERT INTO Parties (DocID, PartyType, Name, Sort) VALUES (@DocID, @PartyType, @Name, @Sort)",
+                                           "@DocID", docID, "@PartyType", partyType, "@Name", name, "@Sort", sort)
                 Else
                     GlobalMethods.WriteConversionLog(0, docNumber, name, String.Empty, "No document found for doc# " & docNumber, String.Empty, "Unable to find document for " & partyType,
                                                      GlobalMethods.ConversionSections.Parties.ToString, GlobalMethods.EventType.Invalid_Entry.ToString)

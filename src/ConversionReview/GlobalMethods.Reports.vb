@@ -98,7 +98,7 @@ Namespace Global.ConversionReview.Common
                 status.UpdateStatus("Checking document numbers")
                 If CInt(doc(2)) <> CInt(nextDoc(2)) OrElse docs(i).Item1 <= docs(i - 1).Item1 + 1 Then Continue For
                 Dim expected = (docs(i - 1).Item1 + 1).ToString(CultureInfo.InvariantCulture).PadLeft((doc(1) & "").Trim().Length, "0"c)
-                ExecuteReport(con, "INSERT INTO ConvReviewMissingDocsDB (DocNumber, ExpectedNextDocNumber, NextDocNumber, Book, Page, DocID, DepartmentID, RecordingDate) " &
+                NonQuery(con, "INSERT INTO ConvReviewMissingDocsDB (DocNumber, ExpectedNextDocNumber, NextDocNumber, Book, Page, DocID, DepartmentID, RecordingDate) " &
                               "VALUES (@DocNumber, @Expected, @Next, @Book, @Page, @DocID, @DepartmentID, @RecordingDate)",
                               "@DocNumber", doc(1), "@Expected", expected, "@Next", nextDoc(1), "@Book", doc(3), "@Page", doc(4),
                               "@DocID", doc(0), "@DepartmentID", doc(2), "@RecordingDate", doc(5))
@@ -166,23 +166,14 @@ Namespace Global.ConversionReview.Common
         ''' </summary>
         Private Sub ClearReviewTable(con As SqlConnection, table As String, columns As String)
             If Not HasConversionTable(con, table) Then
-                ExecuteReport(con, "CREATE TABLE " & table & " ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, " & columns & ")")
+                NonQuery(con, "CREATE TABLE " & table & " ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, " & columns & ")")
             End If
-            ExecuteReport(con, "DELETE FROM " & table)
-        End Sub
-
-        ''' <summary>
-        ''' Runs sql with parameters given as name, value pairs; Nothing becomes DBNull.
-        ''' </summary>
-        Private Sub ExecuteReport(con As SqlConnection, sql As String, ParamArray params() As Object)
-            Using cmd = ReportCommand(con, sql, params)
-                cmd.ExecuteNonQuery()
-            End Using
+            NonQuery(con, "DELETE FROM " & table)
         End Sub
 
         Private Function ReportRows(con As SqlConnection, sql As String, ParamArray params() As Object) As List(Of Object())
             Dim rows As New List(Of Object())
-            Using cmd = ReportCommand(con, sql, params), rdr = cmd.ExecuteReader()
+            Using cmd = Command(con, sql, params), rdr = cmd.ExecuteReader()
                 While rdr.Read()
                     Dim row(rdr.FieldCount - 1) As Object
                     rdr.GetValues(row)
@@ -191,13 +182,6 @@ Namespace Global.ConversionReview.Common
             End Using
             Return rows
         End Function
-
-        Private Function ReportCommand(con As SqlConnection, sql As String, params() As Object) As SqlCommand
-            Dim cmd As New SqlCommand(sql, con)
-            For i = 0 To params.Length - 2 Step 2
-                cmd.Parameters.AddWithValue(CStr(params(i)), If(params(i + 1), DBNull.Value))
-            Next
-            Return cmd
-        End Function
     End Module
 End Namespace
+

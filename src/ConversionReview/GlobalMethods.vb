@@ -178,7 +178,7 @@ Namespace Global.ConversionReview.Common
         End Function
 
         ''' <summary>A command on con with the given name/value parameter pairs (Nothing as NULL).</summary>
-        Private Function Command(con As SqlConnection, sql As String, ParamArray nameValues As Object()) As SqlCommand
+        Friend Function Command(con As SqlConnection, sql As String, ParamArray nameValues As Object()) As SqlCommand
             Dim cmd As New SqlCommand(sql, con)
             For i = 0 To nameValues.Length - 1 Step 2
                 cmd.Parameters.AddWithValue(nameValues(i), If(nameValues(i + 1), DBNull.Value))
@@ -187,14 +187,14 @@ Namespace Global.ConversionReview.Common
         End Function
 
         ''' <summary>The first value the query returns as an Integer; 0 when it returns nothing or NULL.</summary>
-        Private Function ScalarInteger(con As SqlConnection, sql As String, ParamArray nameValues As Object()) As Integer
+        Friend Function ScalarInteger(con As SqlConnection, sql As String, ParamArray nameValues As Object()) As Integer
             Using cmd = Command(con, sql, nameValues)
                 Dim value = cmd.ExecuteScalar()
                 Return If(value Is Nothing OrElse IsDBNull(value), 0, CInt(value))
             End Using
         End Function
 
-        Private Sub NonQuery(con As SqlConnection, sql As String, ParamArray nameValues As Object())
+        Friend Sub NonQuery(con As SqlConnection, sql As String, ParamArray nameValues As Object())
             Using cmd = Command(con, sql, nameValues)
                 cmd.ExecuteNonQuery()
             End Using

@@ -29,10 +29,7 @@ Namespace Global.ConversionStorage
         End Function
 
         Private Shared Function Execute(con As SqlConnection, sql As String, item As Object, props As IEnumerable(Of PropertyInfo)) As Integer
-            Using cmd As New SqlCommand(sql, con)
-                For Each p In props
-                    cmd.Parameters.AddWithValue("@" & p.Name, If(p.GetValue(item), DBNull.Value))
-                Next
+            Using cmd = GlobalMethods.Command(con, sql, props.SelectMany(Function(p) New Object() {"@" & p.Name, p.GetValue(item)}).ToArray())
                 Return cmd.ExecuteNonQuery()
             End Using
         End Function
@@ -62,19 +59,14 @@ Namespace Global.ConversionStorage
 
         ''' <summary>The first row of the query as a T (Nothing when none); columns fill same-named properties.</summary>
         Private Shared Function ReadOne(Of T As New)(sql As String, ParamArray nameValues As Object()) As T
-            Using con = Open(), cmd As New SqlCommand(sql, con)
-                For i = 0 To nameValues.Length - 1 Step 2
-                    cmd.Parameters.AddWithValue(nameValues(i), nameValues(i + 1))
+            Using con = Open(), cmd = GlobalMethods.Command(con, sql, nameValues), reader = cmd.ExecuteReader()
+                If Not reader.Read() Then Return Nothing
+                Dim item As New T
+                For Each p In Columns(item)
+                    Dim value = reader(reader.GetOrdinal(p.Name))
+                    If Not IsDBNull(value) Then p.SetValue(item, System.Convert.ChangeType(value, If(Nullable.GetUnderlyingType(p.PropertyType), p.PropertyType)))
                 Next
-                Using reader = cmd.ExecuteReader()
-                    If Not reader.Read() Then Return Nothing
-                    Dim item As New T
-                    For Each p In Columns(item)
-                        Dim value = reader(reader.GetOrdinal(p.Name))
-                        If Not IsDBNull(value) Then p.SetValue(item, System.Convert.ChangeType(value, If(Nullable.GetUnderlyingType(p.PropertyType), p.PropertyType)))
-                    Next
-                    Return item
-                End Using
+                Return item
             End Using
         End Function
 

@@ -23,10 +23,9 @@ Namespace Global.CSA.Titles
 
         ''' <summary>The ID of the latest title with this number, 0 when there is none.</summary>
         Public Shared Function GetTitleID(number As String) As Integer
-            Using con As New SqlClient.SqlConnection(connectionString), cmd As New SqlClient.SqlCommand("SELECT TOP 1 ID FROM Titles WHERE Number = @Number ORDER BY ID DESC", con)
-                cmd.Parameters.AddWithValue("@Number", If(number, String.Empty))
+            Using con As New SqlClient.SqlConnection(connectionString)
                 con.Open()
-                Return CInt(Val(cmd.ExecuteScalar() & ""))
+                Return GlobalMethods.ScalarInteger(con, "SELECT TOP 1 ID FROM Titles WHERE Number = @Number ORDER BY ID DESC", "@Number", If(number, String.Empty))
             End Using
         End Function
 
