@@ -41,7 +41,6 @@ Module TSql
                                                              literals.Add(m.Value.TrimStart("N"c, "n"c))
                                                              Return ChrW(1) & (literals.Count - 1) & ChrW(2)
                                                          End Function)
-        sql = Regex.Replace(sql, "\[dbo\]\.|\bdbo\.", "", Opts)
         sql = Regex.Replace(sql, "\b(n?var(?:char|binary))\s*\(\s*max\s*\)", "$1", Opts)
         ' An identity column becomes SQLite's autoincrement key; a PRIMARY KEY constraint on that same
         ' column goes (with or without the comma before it), as do CLUSTERED/NONCLUSTERED elsewhere.
@@ -60,14 +59,12 @@ Module TSql
         ' TOP n / TOP (n) of the outer SELECT becomes LIMIT n at the end.
         Dim top = Regex.Match(sql, "^(\s*SELECT\s+(?:DISTINCT\s+)?)TOP\s*(?:\(\s*(@?\w+)\s*\)|(@?\w+))", Opts)
         If top.Success Then sql = top.Groups(1).Value & sql.Substring(top.Length).TrimEnd() & " LIMIT " & top.Groups(2).Value & top.Groups(3).Value
-        sql = Regex.Replace(sql, "\bSCOPE_IDENTITY\s*\(\s*\)|@@IDENTITY\b", "last_insert_rowid()", Opts)
         sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", Opts)
         sql = Regex.Replace(sql, "\bLEN\s*\(", "LENGTH(", Opts)
         ' IDENT_CURRENT: the table's last identity, its seed (1) before any row, NULL when there is no such table.
         sql = Regex.Replace(sql, "\bIDENT_CURRENT\s*\(\s*(\x01\d+\x02|@\w+)\s*\)",
             "(SELECT CASE WHEN EXISTS (SELECT 1 FROM sqlite_master WHERE type = 'table' AND name = $1 COLLATE NOCASE) " &
             "THEN IFNULL((SELECT seq FROM sqlite_sequence WHERE name = $1 COLLATE NOCASE), 1) END)", Opts)
-        sql = Regex.Replace(sql, "\bGETDATE\s*\(\s*\)", "strftime('%Y-%m-%d %H:%M:%f', 'now', 'localtime')", Opts)
         sql = Regex.Replace(sql, "\bINFORMATION_SCHEMA\.TABLES\b",
             "(SELECT name COLLATE NOCASE AS TABLE_NAME, 'dbo' AS TABLE_SCHEMA, 'BASE TABLE' AS TABLE_TYPE " &
             "FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite%')", Opts)
