@@ -99,9 +99,9 @@ Namespace Global.ConversionReview.Common
                 If CInt(doc(2)) <> CInt(nextDoc(2)) OrElse docs(i).Item1 <= docs(i - 1).Item1 + 1 Then Continue For
                 Dim expected = (docs(i - 1).Item1 + 1).ToString(CultureInfo.InvariantCulture).PadLeft((doc(1) & "").Trim().Length, "0"c)
                 NonQuery(con, "INSERT INTO ConvReviewMissingDocsDB (DocNumber, ExpectedNextDocNumber, NextDocNumber, Book, Page, DocID, DepartmentID, RecordingDate) " &
-                              "VALUES (@DocNumber, @Expected, @Next, @Book, @Page, @DocID, @DepartmentID, @RecordingDate)",
-                              "@DocNumber", doc(1), "@Expected", expected, "@Next", nextDoc(1), "@Book", doc(3), "@Page", doc(4),
-                              "@DocID", doc(0), "@DepartmentID", doc(2), "@RecordingDate", doc(5))
+                         "VALUES (@DocNumber, @Expected, @Next, @Book, @Page, @DocID, @DepartmentID, @RecordingDate)",
+                         "@DocNumber", doc(1), "@Expected", expected, "@Next", nextDoc(1), "@Book", doc(3), "@Page", doc(4),
+                         "@DocID", doc(0), "@DepartmentID", doc(2), "@RecordingDate", doc(5))
                 sb.AppendLine(String.Format("Department {0}: after {1} expected {2}, next is {3}", doc(2), doc(1), expected, nextDoc(1)))
                 gaps += 1
             Next
@@ -184,4 +184,3 @@ Namespace Global.ConversionReview.Common
         End Function
     End Module
 End Namespace
-
