@@ -127,6 +127,8 @@ Public Class frmMain
         End While
 
         dbRdr.Close()
+        linq.Close()
+        linq.Dispose()
     End Sub
 
     ''' <summary>
@@ -163,6 +165,8 @@ Public Class frmMain
         End While
 
         dbRdr.Close()
+        linq.Close()
+        linq.Dispose()
     End Sub
     ''' <summary>
     ''' Builds a fixed image department list: a blank entry, then five literal names. Each
@@ -281,8 +285,8 @@ Public Class frmMain
     ''' tables exist, and opens the text log. It then opens the source connection chosen by the
     ''' provider radio and runs each checked section in a fixed order, whatever order the boxes were
     ''' ticked in, passing every section the same source and destination connections. Nothing here
-    ''' catches exceptions, so the closing steps after the last section run only when every section
-    ''' returns normally.
+    ''' catches exceptions, but the closing steps after the last section run in a Finally, so a
+    ''' section that throws still leaves the log closed, the connections closed and the form usable.
     ''' </summary>
     Sub Convert()
         Dim dbServer As String
@@ -400,6 +404,9 @@ Public Class frmMain
         Me.Cursor = Cursors.WaitCursor
         SetFormState(False)
 
+        ' When a section throws, the Finally below still closes the text log and the connections
+        ' and unlocks the form before the exception goes on to the caller.
+        Try
 
         If Not logpath.EndsWith("\") Then logpath &= "\"
         ' FileMode.Create truncates any earlier file, so each run starts a fresh log named from
@@ -569,12 +576,18 @@ Public Class frmMain
         Dim s As New Status(0)
         s.UpdateMessage("Conversion complete!", True)
 
+        Finally
+        ' Nothing when the log file could not be made on the first run; closing again is harmless.
+        mLogFileStreamWriter?.Close()
+
         Me.Cursor = Cursors.Default
 
         ' Controls are unlocked before the connections below are closed.
         SetFormState(True)
 
         If Not IsNothing(cnOLE) Then
+            cnOLE.Close()
+            cnOLE.Dispose()
         End If
 
         ' cn is created with New at the top, so it is never Nothing and this branch always runs,
@@ -587,6 +600,7 @@ Public Class frmMain
         ' finished.
         linq.Close()
         linq.Dispose()
+        End Try
 
     End Sub
 
@@ -664,10 +678,13 @@ Public Class frmMain
 
 
         Me.Cursor = Cursors.WaitCursor
-        GlobalMethods.DoDocCountsReport(linq, logpath)
-        Me.Cursor = Cursors.Default
-        linq.Close()
-        linq.Dispose()
+        Try
+            GlobalMethods.DoDocCountsReport(linq, logpath)
+        Finally
+            Me.Cursor = Cursors.Default
+            linq.Close()
+            linq.Dispose()
+        End Try
     End Sub
 
     Sub CreateMarriageLicenseReport()
@@ -693,10 +710,13 @@ Public Class frmMain
 
 
         Me.Cursor = Cursors.WaitCursor
-        GlobalMethods.DoMarriageLicenseBalanceReport(linq, logpath)
-        Me.Cursor = Cursors.Default
-        linq.Close()
-        linq.Dispose()
+        Try
+            GlobalMethods.DoMarriageLicenseBalanceReport(linq, logpath)
+        Finally
+            Me.Cursor = Cursors.Default
+            linq.Close()
+            linq.Dispose()
+        End Try
     End Sub
 
     Sub CreateTitlesReport()
@@ -722,10 +742,13 @@ Public Class frmMain
 
 
         Me.Cursor = Cursors.WaitCursor
-        GlobalMethods.DoTitlesBalancingReport(linq, logpath)
-        Me.Cursor = Cursors.Default
-        linq.Close()
-        linq.Dispose()
+        Try
+            GlobalMethods.DoTitlesBalancingReport(linq, logpath)
+        Finally
+            Me.Cursor = Cursors.Default
+            linq.Close()
+            linq.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
@@ -758,10 +781,13 @@ Public Class frmMain
         Dim sta As New Status(0)
 
 
-        GlobalMethods.DoConversionReport(linq, logpath, sta)
-        Me.Cursor = Cursors.Default
-        linq.Close()
-        linq.Dispose()
+        Try
+            GlobalMethods.DoConversionReport(linq, logpath, sta)
+        Finally
+            Me.Cursor = Cursors.Default
+            linq.Close()
+            linq.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
@@ -794,10 +820,13 @@ Public Class frmMain
         Dim sta As New Status(0)
 
 
-        GlobalMethods.FindDocumentsWithoutImages(linq, sta)
-        Me.Cursor = Cursors.Default
-        linq.Close()
-        linq.Dispose()
+        Try
+            GlobalMethods.FindDocumentsWithoutImages(linq, sta)
+        Finally
+            Me.Cursor = Cursors.Default
+            linq.Close()
+            linq.Dispose()
+        End Try
     End Sub
 
 
@@ -927,6 +956,7 @@ Public Class frmMain
             .DatabaseName = txtDestDatabase.Text
             .con = GlobalMethods.SharedConnection
             .ShowDialog()
+            .Dispose()
         End With
     End Sub
 

@@ -2,7 +2,7 @@ Imports AllaNia
 
 ''' <summary>
 ''' The jobs that need only the destination and the sources: the connection checks, the lists
-''' filled at the start, and a conversion with no section ticked.
+''' filled at the start, a conversion with no section ticked and one whose section fails.
 ''' </summary>
 Public Class ConnectionTests
 
@@ -52,6 +52,21 @@ Public Class ConnectionTests
         Check.Equal("End conversion", log.Rows(3)("Comment"))
         Dim text = File.ReadAllText(Path.Combine(form.txtLogFolder.Text, "TestConversionLog.txt"))
         Check.IsTrue(text.StartsWith("Begin conversion [") AndAlso text.Contains("End conversion ["), text)
+    End Sub
+
+    Public Sub ConvertWhoseSectionFailsClosesTheLogAndUnlocksTheForm()
+        Dim form = MainForm(NewDatabase(), TempFolder())
+        form.chkDocs.Checked = True
+        Dim failed = False
+        Try
+            form.Convert()
+        Catch ex As Exception
+            failed = True
+        End Try
+        Check.IsTrue(failed, "the folder has no documents file")
+        Check.IsTrue(form.btnConvert.Enabled AndAlso form.MenuStrip1.Enabled, "form unlocked")
+        Check.Equal(Cursors.Default, form.Cursor)
+        Check.IsTrue(Not ConversionReview.Common.GlobalMethods.mLogFileFileStream.CanWrite, "text log closed")
     End Sub
 
     Public Sub DatabaseModeReadsSubdivisionsFromTheSourceDatabase()
