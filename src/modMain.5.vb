@@ -156,13 +156,12 @@ Partial Module modMain
 
             currentDocNumber = GlobalMethods.GetDataField(dataReader, legalDocKeyField)
             status.UpdateStatus("Converting legals for doc# " & currentDocNumber, False)
-            exceptionLog.DocID = validDocID
             exceptionLog.DocNumber = currentDocNumber
 
 
-            ' The lookup runs after exceptionLog.DocID was set, so that log keeps DocID 0. A DocID
-            ' of zero or less skips the row without storing a legal or a log.
+            ' A DocID of zero or less skips the row without storing a legal or a log.
             validDocID = GlobalMethods.GetDocID(sqlDestConnection, currentDocNumber)
+            exceptionLog.DocID = validDocID
 
             If validDocID > 0 Then
 
@@ -306,9 +305,10 @@ Partial Module modMain
                 Dim foundPart As Boolean = False
 
                 If lotBlock2.Contains("-P") Or lotBlock2.Contains("PT") Or lotBlock2.StartsWith("PTS") Then
-                    ' "-PT OF" is removed before "-PT" so " OF" is not left behind.
-                    lotBlock2 = lotBlock2.Replace("-PT OF", "").Replace("-PT", "").Replace("-PTS", "").Replace("-P", "")
-                    lotBlock2 = lotBlock2.Replace(" PTS", "").Replace(" PTS OF", "").Replace("PTS", "").Replace("PT", "")
+                    ' Longer forms go first: "-PT OF" and "-PTS" before "-PT", " PTS OF" before
+                    ' " PTS", so no " OF" or "S" is left behind.
+                    lotBlock2 = lotBlock2.Replace("-PT OF", "").Replace("-PTS", "").Replace("-PT", "").Replace("-P", "")
+                    lotBlock2 = lotBlock2.Replace(" PTS OF", "").Replace(" PTS", "").Replace("PTS", "").Replace("PT", "")
                     lotBlock2 = lotBlock2.Trim()
                     foundPart = True
 
@@ -383,8 +383,8 @@ Partial Module modMain
 
 
                 If section.Contains("-P") Or section.Contains("PT") Or section.StartsWith("PTS") Then
-                    section = section.Replace("-PT OF", "").Replace("-PT", "").Replace("-PTS", "").Replace("-P", "")
-                    section = section.Replace(" PTS", "").Replace(" PTS OF", "").Replace("PTS", "").Replace("PT", "")
+                    section = section.Replace("-PT OF", "").Replace("-PTS", "").Replace("-PT", "").Replace("-P", "")
+                    section = section.Replace(" PTS OF", "").Replace(" PTS", "").Replace("PTS", "").Replace("PT", "")
                     section = section.Trim()
                     foundPart = True
 

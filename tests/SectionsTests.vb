@@ -66,6 +66,15 @@ Public Class SectionsTests
         Check.Equal("1|3|4|1 1|3|5|2 2|3|4|3 2|3|5|4", Joined(database, "SELECT Section, Block, Lot, LegalSort FROM Legals ORDER BY LegalSort"))
     End Sub
 
+    Public Sub LegalsDropPartsWordsFromBlockAndSection()
+        Dim database = NewDatabase(), folder = TempFolder()
+        AddDocuments(database, "2001")
+        WriteFile(folder, "lrplgl.csv", "RECNUM,SUBDIVISION,BLOCK,LOT,TOWNSHIP,RANGE,SECTION,TRACT1,TRACT2", "2001,,3-PTS,4,,,7 PTS OF 8,,", "2001,,4 PTS OF 5,1,,,9-PTS,,")
+        Dim form = MainForm(database, folder)
+        Check.Equal("Done!", Run(form, form.chkLegal))
+        Check.Equal("7|3|4 8|3|4 9|4|1 9|5|1", Joined(database, "SELECT Section, Block, Lot FROM Legals ORDER BY ID"))
+    End Sub
+
     ''' <summary>
     ''' Related documents find both documents through ConversionKey, written by the Documents section
     ''' of the same run: a related number without a converted document is kept as text, and a row
