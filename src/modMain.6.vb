@@ -94,6 +94,8 @@ Partial Module modMain
         'Cleanup
         sqlComm.Dispose()
         accessCommand.Dispose()
+        accessCommand2.Dispose()
+        odbcDataAdapter.Dispose()
     End Sub
 
     ''' <summary>
@@ -178,7 +180,7 @@ Partial Module modMain
         Catch ex As Exception
             Dim newException = New ConversionStorage.Domain.ConversionLog With {
                                     .DocID = DocId,
-                                    .DocNumber = "Unknown",
+                                    .DocNumber = If(String.IsNullOrEmpty(DocNumber), "Unknown", DocNumber),
                                     .OriginalValue = String.Empty,
                                     .NewValue = String.Empty,
                                     .exception = ex.Message,
@@ -255,7 +257,12 @@ Partial Module modMain
                 Trace.TraceWarning(e.Message)
             End Try
 
-            Dim files As String() = Directory.GetFiles(folderBeingProcessed)
+            Dim files As String() = {}
+            Try
+                files = Directory.GetFiles(folderBeingProcessed)
+            Catch e As UnauthorizedAccessException
+                Trace.TraceWarning(e.Message)
+            End Try
             For Each sFile As String In files
 
                 Dim filespec As String
@@ -326,7 +333,12 @@ Partial Module modMain
 
             ' The file list is captured before any splitting. The page files written into this
             ' folder below are therefore not picked up again as source files.
-            Dim files As String() = Directory.GetFiles(folderBeingProcessed)
+            Dim files As String() = {}
+            Try
+                files = Directory.GetFiles(folderBeingProcessed)
+            Catch e As UnauthorizedAccessException
+                Trace.TraceWarning(e.Message)
+            End Try
             For Each sFile As String In files
 
                 ' The count advances for every listed file, including ones that vanish before the
@@ -346,7 +358,15 @@ Partial Module modMain
                     ' being handled if loading it fails.
                     GlobalMethods.mLogFileStreamWriter.Flush()
 
-                    Dim newImage As System.Drawing.Bitmap = Drawing.Bitmap.FromFile(filespec)
+                    Dim newImage As System.Drawing.Bitmap
+                    Try
+                        newImage = Drawing.Bitmap.FromFile(filespec)
+                    Catch ex As Exception
+                        ' A file that is no image, such as a thumbnail cache or a text file, is
+                        ' logged and left where it is, and the run goes on with the next file.
+                        frmMain.WriteLogEntry(filespec & " is not an image and was skipped: " & ex.Message)
+                        Continue For
+                    End Try
                     Dim totalPages As Integer = newImage.GetFrameCount(Drawing.Imaging.FrameDimension.Page)
                     ' The bitmap is disposed straight after reading the page count. GDI+ keeps a
                     ' file loaded by FromFile locked, which would block the split and the move
@@ -356,7 +376,7 @@ Partial Module modMain
                     'Get filename without tif or extension
                     Dim newFilename As String
                     newFilename = filespec.Substring(filespec.LastIndexOf("\") + 1)
-                    newFilename = newFilename.Substring(0, newFilename.LastIndexOf(".")) 'filename without extension
+                    If newFilename.Contains(".") Then newFilename = newFilename.Substring(0, newFilename.LastIndexOf(".")) 'filename without extension
 
                     ' Split pages are temporary files in the source folder, so they are always
                     ' moved, whatever option is chosen. Single-page files follow the chosen
@@ -423,7 +443,7 @@ Partial Module modMain
                     Try
                         File.Copy(sourceFile, destFile, True)
                     Catch ex As Exception
-                        frmMain.WriteLogEntry("Overwriting file " & destFile)
+                        frmMain.WriteLogEntry("Overwriting file " & destFile & " failed: " & ex.Message)
                     End Try
                 Else
                     File.Copy(sourceFile, destFile, True)
@@ -488,20 +508,19 @@ Partial Module modMain
         'Choose table based on Dept dropdown
         Select Case deptName
             Case MARRIAGE_DEPT_NAME
-                imagesTable = marriageImagesTable
+                tableName = marriageImagesTable
             Case MARRIAGE_APP_DEPT_NAME
-                imagesTable = marriageAppsImagesTable
+                tableName = marriageAppsImagesTable
             Case BIRTH_DEPT_NAME
-                imagesTable = birthImagesTable
+                tableName = birthImagesTable
             Case DEATH_DEPT_NAME
-                imagesTable = deathImagesTable
-            ' The self-assignment keeps whatever imagesTable already holds, so unknown department
-            ' names fall back to the general images table.
+                tableName = deathImagesTable
+            ' imagesTable itself is never overwritten, so unknown department names fall back to
+            ' the general images table.
             Case Else
-                'Default so imagesTable is set
-                imagesTable = imagesTable
+                'Default so tableName is set
+                tableName = imagesTable
         End Select
-        tableName = imagesTable
         accessCount = "SELECT * FROM " & tableName
         accessCommand.CommandText = accessCount
 

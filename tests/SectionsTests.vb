@@ -138,6 +138,7 @@ Public Class SectionsTests
         Dim database = NewDatabase(), src = TempFolder(), dest = TempFolder()
         WriteTiff(Path.Combine(src, "a.tif"), 3)
         WriteTiff(Path.Combine(src, "b.tif"), 1)
+        File.WriteAllText(Path.Combine(src, "notes.txt"), "not an image")
         ' SplitImages appends "\" to the folder and System.Drawing opens the files natively under
         ' Mono, so a link named "<folder>\" leads there to the folder itself.
         If Path.DirectorySeparatorChar = "/"c Then Diagnostics.Process.Start("ln", "-s '" & src & "' '" & src & "\'").WaitForExit()
@@ -149,7 +150,7 @@ Public Class SectionsTests
             Check.Equal(1, page.GetFrameCount(Drawing.Imaging.FrameDimension.Page))
             Check.Equal(40, CType(page, Drawing.Bitmap).GetPixel(3, 3).R, "page 2's grey")
         End Using
-        Check.Equal("a.tif b.tif", String.Join(" ", Directory.GetFiles(src).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f)), "the source keeps only the originals")
+        Check.Equal("a.tif b.tif notes.txt", String.Join(" ", Directory.GetFiles(src).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f)), "the source keeps only the originals")
     End Sub
 
     ''' <summary>
