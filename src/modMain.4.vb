@@ -17,7 +17,8 @@ Partial Module modMain
         ' A new validator per record keeps values from the previous record from carrying over.
         Dim validator As DocumentsValidator = New DocumentsValidator()
 
-        ' docId stays 0 unless a new document is inserted. The log loop below relies on that.
+        ' docId stays 0 until the document is inserted or, in update mode, found. The log loop
+        ' below relies on that.
         Dim docId As Integer
         Dim fee As Decimal
 
@@ -207,7 +208,8 @@ Partial Module modMain
                             .Connection = sqlDestConnection
                         }
                         Dim strDeptInst As String
-                        ' Office 1 is the default. Only UCC codes also go to office 3.
+                        ' Office 1, which every document uses, always gets the instrument. UCC
+                        ' codes also go to office 3.
                         Dim officeID As Integer = 1
                         ' " UCC" has a leading space, so a code that is just "UCC FS" would not
                         ' match the Contains test. That is why it is checked on its own.
@@ -216,9 +218,17 @@ Partial Module modMain
                         End If
                         strDeptInst = "INSERT INTO DeptInstruments (DeptID, InstrumentId) VALUES (@DeptID, @InstrumentId)"
                         cmdDeptInst.CommandText = strDeptInst
-                        cmdDeptInst.Parameters.AddWithValue("@DeptID", officeID)
+                        cmdDeptInst.Parameters.AddWithValue("@DeptID", 1)
                         cmdDeptInst.Parameters.AddWithValue("@InstrumentId", mapFound)
-                        cmdDeptInst.ExecuteNonQuery()
+                        Try
+                            cmdDeptInst.ExecuteNonQuery()
+                            If officeID <> 1 Then
+                                cmdDeptInst.Parameters("@DeptID").Value = officeID
+                                cmdDeptInst.ExecuteNonQuery()
+                            End If
+                        Finally
+                            cmdDeptInst.Dispose()
+                        End Try
 
                         ' The event type "Invalid_Entry" is logged as "Invalid Entry".
                         ConversionLogWriter.logErrorMessages("Instrument Code",
@@ -410,6 +420,7 @@ Partial Module modMain
                 ' Update mode never inserts. With no matching document, a log entry is written and
                 ' the record ends here.
                 If doc_id > 0 Then
+                    docId = doc_id
 
                     Dim existingDocInstId As Integer = GlobalMethods.GetDocInstrumentID(sqlDestConnection, doc_id)
 
@@ -532,20 +543,24 @@ Partial Module modMain
 
                 'Update doc_id in table
                 For Each log In logsList
-                    ' docId is only assigned on the insert path. In update mode, or when
-                    ' InsertDocRecord returns 0, every log keeps DocID 0.
+                    ' docId is the inserted or updated document. When no document was found to
+                    ' update, or InsertDocRecord returns 0, every log keeps DocID 0.
                     log.DocID = docId
                 Next
 
                 DataController.ConversionLogProvider.StoreConversionLogs(logsList)
 
-                ' Clearing only happens after storing. When an exception reaches the outer Catch,
-                ' entries already added stay in the list.
+                ' Clearing happens after storing here, and in the outer Catch when an exception
+                ' reaches it, so no entry is left for the next record.
                 logsList.Clear()
 
             End If
 
         Catch e As Exception
+
+            ' This record's entries are dropped, so they are not stored under the next record's
+            ' document id.
+            logsList.Clear()
 
             ' DocNumber is still "Unknown" if the exception came before the number was read.
             GlobalMethods.WriteConversionLog(0, _

@@ -85,6 +85,14 @@ Public Class StorageTests
         Check.Equal(1, LogCount(database, "DocNumber = '10 04' AND Type = 'Exception' AND Exception LIKE '%spaces%'"))
     End Sub
 
+    Public Sub DocumentsLinkANewUccInstrumentToOfficeOneAndThree()
+        Dim database = NewDatabase(), folder = TempFolder()
+        WriteFile(folder, "LRPRCV.csv", DocHeader, "1001,2015-03-04,,,FS UCC,,,,0,", "1002,2015-03-04,,,ZZ,,,,0,")
+        Dim form = MainForm(database, folder)
+        Run(form, form.chkDocs)
+        Check.Equal("FS UCC|1 FS UCC|3 ZZ|1", String.Join(" ", Rows(database, "SELECT i.Code, d.DeptID FROM DeptInstruments d JOIN Instruments i ON i.ID = d.InstrumentId ORDER BY i.Code, d.DeptID").Rows.Cast(Of DataRow).Select(Function(r) r(0) & "|" & r(1))))
+    End Sub
+
     Public Sub DocumentsUpdateModeUpdatesExistingAndLogsMissing()
         Dim database = NewDatabase(), folder = TempFolder()
         Scalar(database, "INSERT INTO Instruments (Code, Name) VALUES ('WD', 'WARRANTY DEED')")
