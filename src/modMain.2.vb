@@ -253,14 +253,17 @@ Partial Module modMain
         'DataReader (SQL Server equivalent: Recordset) is used to loop through returned 
         'rows in resultset.
         Dim titleBodyDataReader As OdbcDataReader = command.executeReader
-        Do While titleBodyDataReader.Read() And Not frmMain.CheckBoxCancel.Checked
-            'call next method with individual row passed in
-            status.incrementCount()
-            ProcessTitleBody(titleBodyDataReader, sqlDestConnection, status)
-        Loop
-        titleBodyDataReader.Close()
-        query.Dispose()
-        command.Dispose()
+        Try
+            Do While titleBodyDataReader.Read() And Not frmMain.CheckBoxCancel.Checked
+                'call next method with individual row passed in
+                status.incrementCount()
+                ProcessTitleBody(titleBodyDataReader, sqlDestConnection, status)
+            Loop
+        Finally
+            titleBodyDataReader.Close()
+            query.Dispose()
+            command.Dispose()
+        End Try
     End Sub
 
 
@@ -306,8 +309,8 @@ Partial Module modMain
             bodyDescription = bodyDescription.Substring(0, 30)
         End If
 
-        ' Every body type row is inserted with no existence check, and is marked active with VIN
-        ' check off.
+        ' A body type whose code is already there is not added again, so a rerun adds no
+        ' duplicates; a new one is marked active with VIN check off.
         Dim vQVal = "INSERT INTO TitleBodyTypes (Code, Name, Active, UseVinCheck) VALUES (@Code, @Name, 1, 0)"
 
         query.CommandText = vQVal
@@ -315,7 +318,7 @@ Partial Module modMain
         query.Parameters.AddWithValue("@Name", bodyDescription)
         ' This method has no Try, so a failed insert leaves ProcessTitleBody and stops the body
         ' type loop.
-        query.ExecuteNonQuery()
+        If GlobalMethods.ScalarInteger(sqlDestConnection, "SELECT COUNT(*) FROM TitleBodyTypes WHERE Code = @Code", "@Code", bodyCode) = 0 Then query.ExecuteNonQuery()
 
         If conversionLogs.Any() Then
             ConversionLogProvider.StoreConversionLogs(conversionLogs)
@@ -356,7 +359,8 @@ Partial Module modMain
         query.Parameters.AddWithValue("@Alpha", If(alpha, String.Empty))
         query.Parameters.AddWithValue("@Name", If(name, String.Empty))
         query.Parameters.AddWithValue("@Code", code)
-        query.ExecuteNonQuery()
+        ' A brand whose code is already there is not added again, so a rerun adds no duplicates.
+        If GlobalMethods.ScalarInteger(sqlDestConnection, "SELECT COUNT(*) FROM TitleBrands WHERE Code = @Code", "@Code", code) = 0 Then query.ExecuteNonQuery()
     End Sub
 #End Region
 

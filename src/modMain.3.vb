@@ -57,25 +57,28 @@ Partial Module modMain
         ' The reader runs the same query a second time, and the filled table only supplies the
         ' progress total. The cancel box is checked before each row, so cancelling stops after the
         ' current row.
-        While odbcDataReader.Read And Not (frmMain.CheckBoxCancel.Checked)
+        Try
+            While odbcDataReader.Read And Not (frmMain.CheckBoxCancel.Checked)
 
-            st.incrementCount()
+                st.incrementCount()
 
-            Dim titleModel = GetDataField(odbcDataReader, "CODE")
+                Dim titleModel = GetDataField(odbcDataReader, "CODE")
 
-            If (Not String.IsNullOrEmpty(titleModel)) Then
-                ' Only non-blank codes advance the counter, and it advances even when the name
-                ' already exists. For example, if the second non-blank model exists, the third is
-                ' inserted with Code "3" and "2" is never used.
-                recCount = recCount + 1
-                ProcessTitleModels(odbcDataReader, sqlDestConnection, st, recCount)
-            End If
+                If (Not String.IsNullOrEmpty(titleModel)) Then
+                    ' Only non-blank codes advance the counter, and it advances even when the name
+                    ' already exists. For example, if the second non-blank model exists, the third is
+                    ' inserted with Code "3" and "2" is never used.
+                    recCount = recCount + 1
+                    ProcessTitleModels(odbcDataReader, sqlDestConnection, st, recCount)
+                End If
 
-        End While
-        odbcDataReader.Close()
+            End While
+        Finally
+            odbcDataReader.Close()
 
-        sqlDestCommand.Dispose()
-        odbcSrcCommand.Dispose()
+            sqlDestCommand.Dispose()
+            odbcSrcCommand.Dispose()
+        End Try
 
     End Sub
 
@@ -93,7 +96,8 @@ Partial Module modMain
         sqlDestComm.Connection = sqlDestConnection
         Dim sqlSQL = "SELECT count(*) FROM TitleModels WHERE name = @name"
         sqlDestComm.CommandText = sqlSQL
-        sqlDestComm.Parameters.AddWithValue("@name", If(model, String.Empty))
+        ' The name is compared as it would be stored, cut to 40 characters below.
+        sqlDestComm.Parameters.AddWithValue("@name", Left(model, 40))
         ' A null scalar becomes "" and Val gives 0, so a missing result is treated as no match.
         Dim total As Integer = CInt(Val(sqlDestComm.ExecuteScalar() & ""))
 
@@ -146,8 +150,8 @@ Partial Module modMain
 
         sqlDestCommand.Connection = sqlDestConnection
 
-        ' These inserts have no existence check, so each call adds a row whose Code and Name are
-        ' both the flag letter.
+        ' Each call adds a row whose Code and Name are both the flag letter, unless that code is
+        ' already there.
         InsertTitleOdometerFlags(sqlDestConnection, "A")
 
 
@@ -171,7 +175,7 @@ Partial Module modMain
         sqlDestComm.CommandText = sqlSQL
         sqlDestComm.Parameters.AddWithValue("@code", If(code, String.Empty))
         sqlDestComm.Parameters.AddWithValue("@name", If(code, String.Empty))
-        sqlDestComm.ExecuteNonQuery()
+        If GlobalMethods.ScalarInteger(sqlDestConnection, "SELECT COUNT(*) FROM TitleOdometerFlags WHERE Code = @code", "@code", code) = 0 Then sqlDestComm.ExecuteNonQuery()
     End Sub
 
 #End Region
@@ -234,15 +238,18 @@ Partial Module modMain
         '/* Copy data from source to destination */
         Dim odbcDataReader As OdbcDataReader
         odbcDataReader = odbcSrcCommand.executeReader
-        While odbcDataReader.Read And Not (frmMain.CheckBoxCancel.Checked)
-            st.incrementCount()
-            ProcessDocumentRecords(odbcDataReader, sqlDestConnection, sqlDestCommand, st, conversionLogs, instrumentsMappingDictionary)
-        End While
-        odbcDataReader.Close()
+        Try
+            While odbcDataReader.Read And Not (frmMain.CheckBoxCancel.Checked)
+                st.incrementCount()
+                ProcessDocumentRecords(odbcDataReader, sqlDestConnection, sqlDestCommand, st, conversionLogs, instrumentsMappingDictionary)
+            End While
+        Finally
+            odbcDataReader.Close()
 
-        sqlDestCommand.Dispose()
-        odbcSrcCommand.Dispose()
-        odbcSrcCountCommand.Dispose()
+            sqlDestCommand.Dispose()
+            odbcSrcCommand.Dispose()
+            odbcSrcCountCommand.Dispose()
+        End Try
     End Sub
 
     Public Function loadInstrumentsMappingFile(odbcSrcCommand As OdbcCommand, odbcDataAdapter As OdbcDataAdapter) As Dictionary(Of String, String)
@@ -259,12 +266,12 @@ Partial Module modMain
             count = count + 1
             Dim key = ""
             Dim val = ""
-            ' A NewCode or OldCode that is DBNull cannot convert to String and throws. The WHERE
-            ' clause excludes only null OldCode.
+            ' The WHERE clause excludes null OldCode. Appending "" turns a null NewCode into an
+            ' empty string.
             key = odbcDataReader.Item("OldCode")
-            val = odbcDataReader.Item("NewCode")
-            ' Add throws on a duplicate OldCode, so each old code must appear only once.
-            instrumentsMappingDictionary.Add(key, val)
+            val = odbcDataReader.Item("NewCode") & ""
+            ' A repeated OldCode takes the NewCode of its last row.
+            instrumentsMappingDictionary(key) = val
         End While
 
         odbcDataReader.Close()

@@ -812,24 +812,27 @@ Partial Module modMain
         ' The cancel box is checked only between rows, so a row already inside ProcessInstruments
         ' runs to completion. And evaluates both operands, so Read has already advanced when
         ' cancel is seen. That last row is dropped rather than processed.
-        While dataReader.Read And Not frmMain.CheckBoxCancel.Checked
+        Try
+            While dataReader.Read And Not frmMain.CheckBoxCancel.Checked
 
-            ' The count is raised before the row is processed, so the progress shown includes the
-            ' row currently in ProcessInstruments, even if that call then throws.
-            myStatus.incrementCount()
+                ' The count is raised before the row is processed, so the progress shown includes the
+                ' row currently in ProcessInstruments, even if that call then throws.
+                myStatus.incrementCount()
 
-            ProcessInstruments(dataReader, sqlDestConnection, myStatus)
+                ProcessInstruments(dataReader, sqlDestConnection, myStatus)
 
-        End While
+            End While
+        Finally
+            ' The reader is closed before the command is disposed, also when a row throws, leaving
+            ' conSrc free for the next conversion step. That step can then run its own reader on
+            ' the same connection.
+            dataReader.Close()
 
-        ' The reader is closed before the command is disposed, leaving conSrc free for the next
-        ' conversion step. That step can then run its own reader on the same connection.
-        dataReader.Close()
-
-        ' Only the two command objects are disposed here. conSrc and sqlDestConnection are left
-        ' open for the caller, which owns them and may reuse them for further conversions.
-        command.Dispose()
-        connection.Dispose()
+            ' Only the two command objects are disposed here. conSrc and sqlDestConnection are left
+            ' open for the caller, which owns them and may reuse them for further conversions.
+            command.Dispose()
+            connection.Dispose()
+        End Try
 
 
     End Sub
