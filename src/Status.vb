@@ -28,11 +28,12 @@ Public Class Status
                     If percent = 0 Then
                         percent = 1
                     End If
-                    ' Elapsed time scaled by 100/percent, so 10 minutes elapsed at 25% gives 40
-                    ' minutes.
-                    Dim eta As New TimeSpan(CLng((Now.Subtract(dtStartDate).Ticks * 100) / percent))
+                    ' Elapsed time scaled by 100/percent, less the time already elapsed, so 10
+                    ' minutes elapsed at 25% gives 30 minutes still to go. Hours include whole days.
+                    Dim elapsed As Long = Now.Subtract(dtStartDate).Ticks
+                    Dim eta As New TimeSpan(CLng((elapsed * 100) / percent) - elapsed)
 
-                    frmMain.lblStatus.Text = " Percent: " & percent & "% Count: " & currentCount & " " & Message & " ETA: " & eta.Hours & " hours " & eta.Minutes & " minutes"
+                    frmMain.lblStatus.Text = " Percent: " & percent & "% Count: " & currentCount & " " & Message & " ETA: " & Int(eta.TotalHours) & " hours " & eta.Minutes & " minutes"
                     dtLastUpdate = Now
                 End If
                 previousPercent = percent

@@ -30,7 +30,7 @@ Public Class AssessorNumbersValidator
                                                         .Comment = "Truncating Assessor Number", .Exception = "Assessor Number value is longer than 30 characters, truncating this value", .OriginalValue = AssessorNumber, .NewValue = sAssessorNumber})
 
             Else
-                Throw New ArgumentException("Assessor Number value is longer than 30 characters", AssessorNumber)
+                Throw New ArgumentException("Assessor Number value is longer than 30 characters", NameOf(AssessorNumber))
             End If
         Else
             Me.sAssessorNumber = AssessorNumber
