@@ -257,12 +257,7 @@ Partial Module modMain
                 Trace.TraceWarning(e.Message)
             End Try
 
-            Dim files As String() = {}
-            Try
-                files = Directory.GetFiles(folderBeingProcessed)
-            Catch e As UnauthorizedAccessException
-                Trace.TraceWarning(e.Message)
-            End Try
+            Dim files As String() = Directory.GetFiles(folderBeingProcessed)
             For Each sFile As String In files
 
                 Dim filespec As String
@@ -333,12 +328,7 @@ Partial Module modMain
 
             ' The file list is captured before any splitting. The page files written into this
             ' folder below are therefore not picked up again as source files.
-            Dim files As String() = {}
-            Try
-                files = Directory.GetFiles(folderBeingProcessed)
-            Catch e As UnauthorizedAccessException
-                Trace.TraceWarning(e.Message)
-            End Try
+            Dim files As String() = Directory.GetFiles(folderBeingProcessed)
             For Each sFile As String In files
 
                 ' The count advances for every listed file, including ones that vanish before the
