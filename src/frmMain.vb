@@ -91,7 +91,7 @@ Public Class frmMain
     ''' A blank first entry means no instrument is picked by default.
     ''' </summary>
     Sub LoadInstruments()
-        Dim linq As New SqlClient.SqlConnection
+        Dim sqlDestConnection As New SqlClient.SqlConnection
         Dim dbServer As String
         Dim dbName As String
         Dim dbConnString As String
@@ -108,10 +108,10 @@ Public Class frmMain
         ' Windows account running the tool.
         dbConnString = "Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;"
         dbConnString = Replace(Replace(dbConnString, "[database]", dbName), "[server]", dbServer)
-        linq.ConnectionString = dbConnString
-        linq.Open()
+        sqlDestConnection.ConnectionString = dbConnString
+        sqlDestConnection.Open()
 
-        dbCmd.Connection = linq
+        dbCmd.Connection = sqlDestConnection
 
         sSql = "SELECT Name FROM Instruments ORDER BY Name"
         dbCmd.CommandText = sSql
@@ -127,8 +127,8 @@ Public Class frmMain
         End While
 
         dbRdr.Close()
-        linq.Close()
-        linq.Dispose()
+        sqlDestConnection.Close()
+        sqlDestConnection.Dispose()
     End Sub
 
     ''' <summary>
@@ -136,7 +136,7 @@ Public Class frmMain
     ''' first entry.
     ''' </summary>
     Sub LoadDepartments()
-        Dim linq As New SqlClient.SqlConnection
+        Dim sqlDestConnection As New SqlClient.SqlConnection
         Dim dbServer As String
         Dim dbName As String
         Dim dbConnString As String
@@ -149,10 +149,10 @@ Public Class frmMain
 
         dbConnString = "Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;"
         dbConnString = Replace(Replace(dbConnString, "[database]", dbName), "[server]", dbServer)
-        linq.ConnectionString = dbConnString
-        linq.Open()
+        sqlDestConnection.ConnectionString = dbConnString
+        sqlDestConnection.Open()
 
-        dbCmd.Connection = linq
+        dbCmd.Connection = sqlDestConnection
 
         sSql = "SELECT DeptName FROM Departments ORDER BY DeptName"
         dbCmd.CommandText = sSql
@@ -165,34 +165,34 @@ Public Class frmMain
         End While
 
         dbRdr.Close()
-        linq.Close()
-        linq.Dispose()
+        sqlDestConnection.Close()
+        sqlDestConnection.Dispose()
     End Sub
     ''' <summary>
-    ''' Builds a fixed image department list: a blank entry, then five literal names. Each
-    ''' IsNullOrEmpty test checks a non-empty literal, so every name is always added. Items are
+    ''' Builds a fixed image department list: a blank entry, then five department name constants.
+    ''' Each IsNullOrEmpty test checks a non-empty constant, so every name is always added. Items are
     ''' appended without clearing, so each call adds another full set; frmMain_Load is its caller
     ''' here.
     ''' </summary>
     Sub LoadImageDepartmentList()
 
         cboDeptImageList.Items.Add("")
-        If Not String.IsNullOrEmpty("RECORDER") Then
-            cboDeptImageList.Items.Add("RECORDER")
+        If Not String.IsNullOrEmpty(LAND_DEPT_NAME) Then
+            cboDeptImageList.Items.Add(LAND_DEPT_NAME)
         End If
-        If Not String.IsNullOrEmpty("MARRIAGE") Then
-            cboDeptImageList.Items.Add("MARRIAGE")
-        End If
-
-        If Not String.IsNullOrEmpty("MARRIAGE APPLICATIONS") Then
-            cboDeptImageList.Items.Add("MARRIAGE APPLICATIONS")
+        If Not String.IsNullOrEmpty(MARRIAGE_DEPT_NAME) Then
+            cboDeptImageList.Items.Add(MARRIAGE_DEPT_NAME)
         End If
 
-        If Not String.IsNullOrEmpty("BIRTH") Then
-            cboDeptImageList.Items.Add("BIRTH")
+        If Not String.IsNullOrEmpty(MARRIAGE_APP_DEPT_NAME) Then
+            cboDeptImageList.Items.Add(MARRIAGE_APP_DEPT_NAME)
         End If
-        If Not String.IsNullOrEmpty("DEATH") Then
-            cboDeptImageList.Items.Add("DEATH")
+
+        If Not String.IsNullOrEmpty(BIRTH_DEPT_NAME) Then
+            cboDeptImageList.Items.Add(BIRTH_DEPT_NAME)
+        End If
+        If Not String.IsNullOrEmpty(DEATH_DEPT_NAME) Then
+            cboDeptImageList.Items.Add(DEATH_DEPT_NAME)
         End If
     End Sub
 
@@ -298,7 +298,7 @@ Public Class frmMain
         Dim SourceFolder As String
 
 
-        Dim linq As New SqlClient.SqlConnection
+        Dim sqlDestConnection As New SqlClient.SqlConnection
 
         Dim dbConnString As String
 
@@ -315,11 +315,11 @@ Public Class frmMain
         dbConnString = "Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;"
         dbConnString = Replace(Replace(dbConnString, "[database]", dbName), "[server]", dbSql)
 
-        linq.ConnectionString = dbConnString
-        linq.Open()
+        sqlDestConnection.ConnectionString = dbConnString
+        sqlDestConnection.Open()
         ' The two storage helpers set up here and at InitializeConnection below get the same
-        ' destination server and database as linq, so they reach the same database as the
-        ' sections.
+        ' destination server and database as sqlDestConnection, so they reach the same database
+        ' as the sections.
         ConversionStorage.DataController.CreateConnectionString(dbSql, dbName)
 
 
@@ -349,10 +349,10 @@ Public Class frmMain
         ' Each helper table is created only when HasConversionTable reports it missing, so rows
         ' from earlier runs survive a rerun. ConversionKey links an integer DocID to string
         ' DocumentID, Department and AttachmentID values.
-        If Not HasConversionTable(linq, "ConversionKey") Then
+        If Not HasConversionTable(sqlDestConnection, "ConversionKey") Then
             Dim sql As String = ""
             Dim cmdCreateTempTable As New SqlClient.SqlCommand
-            cmdCreateTempTable.Connection = linq
+            cmdCreateTempTable.Connection = sqlDestConnection
             sql = "CREATE TABLE ConversionKey ([DocID] int, [DocumentID] varchar(50), [Department] varchar(50), [AttachmentID] varchar(50))"
             cmdCreateTempTable.CommandText = sql
             cmdCreateTempTable.ExecuteNonQuery()
@@ -363,10 +363,10 @@ Public Class frmMain
             cmdCreateTempTable.ExecuteNonQuery()
         End If
 
-        If Not HasConversionTable(linq, "ConversionLog") Then
+        If Not HasConversionTable(sqlDestConnection, "ConversionLog") Then
             Dim sql As String = ""
             Dim cmdCreateTempTable As New SqlClient.SqlCommand
-            cmdCreateTempTable.Connection = linq
+            cmdCreateTempTable.Connection = sqlDestConnection
             ' ConversionLog uses an identity LogId as its clustered key, so rows sort in insert
             ' order. The other columns hold the document, section, event type, old and new values
             ' and exception text.
@@ -379,14 +379,14 @@ Public Class frmMain
             cmdCreateTempTable.ExecuteNonQuery()
             ' The conversion_data_enabled option is written only on the run that first creates
             ' ConversionLog, using the same open destination connection.
-            SetOption("conversion_data_enabled", "yes", linq, Nothing)
+            SetOption("conversion_data_enabled", "yes", sqlDestConnection, Nothing)
             cmdCreateTempTable.Dispose()
         End If
 
-        If Not HasConversionTable(linq, "ConvReviewMissingDocsDB") Then
+        If Not HasConversionTable(sqlDestConnection, "ConvReviewMissingDocsDB") Then
             Dim sql As String = ""
             Dim cmdCreateTempTable As New SqlClient.SqlCommand
-            cmdCreateTempTable.Connection = linq
+            cmdCreateTempTable.Connection = sqlDestConnection
             ' Holds gaps in document numbering, with the expected and the actual next number,
             ' book, page, department and recording date.
             sql = "CREATE TABLE ConvReviewMissingDocsDB ([ID] int IDENTITY(1,1) NOT NULL, [DocNumber] varchar(20), [ExpectedNextDocNumber] varchar(20), [NextDocNumber] varchar(20), [Book] varchar(30), [Page] varchar(10), [VolCert] varchar(10), [DocID] int, [DepartmentID] int, " _
@@ -439,7 +439,7 @@ Public Class frmMain
         If Me.chkInst.Checked Then
             WriteConversionLog(0, "", "", "", "", "", "Converting Instruments", GlobalMethods.ConversionSections.Instruments.ToString, GlobalMethods.EventType.Start_Section.ToString.Replace("_", " "))
             WriteLogEntry("Converting Instruments...")
-            ConvertInstruments(Connect, linq)
+            ConvertInstruments(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Instruments", GlobalMethods.ConversionSections.Instruments.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
             WriteLogEntry("Finished Converting instruments...")
         End If
@@ -450,7 +450,7 @@ Public Class frmMain
         If Me.chkSubdiv.Checked Then
             WriteConversionLog(0, "", "", "", "", "", "Converting Subdivisions", GlobalMethods.ConversionSections.Lookups.ToString, GlobalMethods.EventType.Start_Section.ToString.Replace("_", " "))
             WriteLogEntry("Converting Subdivisions...")
-            ConvertSubdivisions(Connect, linq)
+            ConvertSubdivisions(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Subdivisions", GlobalMethods.ConversionSections.Lookups.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
             WriteLogEntry("Finished Converting subdivisions...")
         End If
@@ -458,7 +458,7 @@ Public Class frmMain
         If Me.chkBodyType.Checked Then
             WriteConversionLog(0, "", "", "", "", "", "Converting Title Body Types", GlobalMethods.ConversionSections.Lookups.ToString, GlobalMethods.EventType.Start_Section.ToString.Replace("_", " "))
             WriteLogEntry("Converting Title Body Types...")
-            ConvertTitleBodyTypes(Connect, linq)
+            ConvertTitleBodyTypes(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Title Body Types", GlobalMethods.ConversionSections.Lookups.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
             WriteLogEntry("Finished Converting Title Body Types...")
         End If
@@ -466,7 +466,7 @@ Public Class frmMain
         If Me.chkTitleMakes.Checked Then
             WriteConversionLog(0, "", "", "", "", "", "Converting Title Makes", GlobalMethods.ConversionSections.Lookups.ToString, GlobalMethods.EventType.Start_Section.ToString.Replace("_", " "))
             WriteLogEntry("Converting Title Makes...")
-            ConvertTitleMakes(Connect, linq)
+            ConvertTitleMakes(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Title Makes", GlobalMethods.ConversionSections.Lookups.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
             WriteLogEntry("Finished Converting Title Makes...")
         End If
@@ -474,7 +474,7 @@ Public Class frmMain
         If Me.chkTitleBrands.Checked Then
             WriteConversionLog(0, "", "", "", "", "", "Converting Title Brands", GlobalMethods.ConversionSections.Lookups.ToString, GlobalMethods.EventType.Start_Section.ToString.Replace("_", " "))
             WriteLogEntry("Converting Title Brands...")
-            ConvertTitleBrandTypes(Connect, linq)
+            ConvertTitleBrandTypes(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Title Brands", GlobalMethods.ConversionSections.Lookups.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
             WriteLogEntry("Finished Converting Title Brands...")
         End If
@@ -482,7 +482,7 @@ Public Class frmMain
         If Me.chkTitleModels.Checked Then
             WriteConversionLog(0, "", "", "", "", "", "Converting Title Models", GlobalMethods.ConversionSections.Lookups.ToString, GlobalMethods.EventType.Start_Section.ToString.Replace("_", " "))
             WriteLogEntry("Converting Title Models...")
-            ConvertTitleModels(Connect, linq)
+            ConvertTitleModels(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Title Models", GlobalMethods.ConversionSections.Lookups.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
             WriteLogEntry("Finished Converting Title Models...")
         End If
@@ -490,31 +490,31 @@ Public Class frmMain
         If Me.chkOdomFlags.Checked Then
             WriteConversionLog(0, "", "", "", "", "", "Converting Title Odometer Flags", GlobalMethods.ConversionSections.Lookups.ToString, GlobalMethods.EventType.Start_Section.ToString.Replace("_", " "))
             WriteLogEntry("Converting Title Odometer Flags...")
-            ConvertTitleOdometerFlags(Connect, linq)
+            ConvertTitleOdometerFlags(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Title Odometer Flags", GlobalMethods.ConversionSections.Lookups.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
             WriteLogEntry("Finished Converting Title Odometer Flags...")
         End If
 
 
-        ' Documents, parties, legals and related documents each pass Connect and linq in the same
-        ' way as the lookup sections above.
+        ' Documents, parties, legals and related documents each pass Connect and sqlDestConnection
+        ' in the same way as the lookup sections above.
         If Me.chkDocs.Checked Then
             WriteConversionLog(0, "", "", "", "", "", "Converting Documents", GlobalMethods.ConversionSections.Documents.ToString, GlobalMethods.EventType.Start_Section.ToString.Replace("_", " "))
             WriteLogEntry("Converting Documents...")
-            ConvertDocuments(Connect, linq)
+            ConvertDocuments(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Documents", GlobalMethods.ConversionSections.Documents.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
         End If
         If Me.chkNames.Checked Then
             WriteConversionLog(0, "", "", "", "", "", "Converting Parties", GlobalMethods.ConversionSections.Parties.ToString, GlobalMethods.EventType.Start_Section.ToString.Replace("_", " "))
             WriteLogEntry("Converting Parties...")
-            ConvertParties(Connect, linq)
+            ConvertParties(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Parties", GlobalMethods.ConversionSections.Parties.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
         End If
 
         If Me.chkLegal.Checked Then
             WriteConversionLog(0, "", "", "", "", "", "Converting Legals", GlobalMethods.ConversionSections.Legals.ToString, GlobalMethods.EventType.Start_Section.ToString.Replace("_", " "))
             WriteLogEntry("Converting Legals...")
-            ConvertLegals(Connect, linq)
+            ConvertLegals(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Legals", GlobalMethods.ConversionSections.Legals.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
         End If
 
@@ -525,7 +525,7 @@ Public Class frmMain
         If Me.chkRelated.Checked Then
             WriteConversionLog(0, "", "", "", "", "", "Converting Related Docs", GlobalMethods.ConversionSections.Related.ToString, GlobalMethods.EventType.Start_Section.ToString.Replace("_", " "))
             WriteLogEntry("Converting Related Docs...")
-            ConvertRelatedDocs(Connect, linq)
+            ConvertRelatedDocs(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Related Docs", GlobalMethods.ConversionSections.Related.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
         End If
 
@@ -537,14 +537,14 @@ Public Class frmMain
             WriteLogEntry("Converting Titles...")
             ' Titles and title liens are converted through the Titles helper, which takes the same
             ' two connections as the form's own section methods.
-            Titles.ConvertTitles(Connect, linq)
+            Titles.ConvertTitles(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Titles", GlobalMethods.ConversionSections.Titles.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
         End If
 
         If Me.chkTitleLiens.Checked Then
             WriteConversionLog(0, "", "", "", "", "", "Converting Title Liens", GlobalMethods.ConversionSections.TitleLiens.ToString, GlobalMethods.EventType.Start_Section.ToString.Replace("_", " "))
             WriteLogEntry("Converting Title Liens...")
-            Titles.ConvertTitleLiens(Connect, linq)
+            Titles.ConvertTitleLiens(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Title Liens", GlobalMethods.ConversionSections.TitleLiens.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
         End If
 
@@ -561,7 +561,7 @@ Public Class frmMain
         If Me.chkImages.Checked Then
             WriteConversionLog(0, "", "", "", "", "", "Converting Images", GlobalMethods.ConversionSections.Images.ToString, GlobalMethods.EventType.Start_Section.ToString.Replace("_", " "))
             WriteLogEntry("Converting Images...")
-            ConvertImages(Connect, linq)
+            ConvertImages(Connect, sqlDestConnection)
             WriteConversionLog(0, "", "", "", "", "", "Finished Converting Images", GlobalMethods.ConversionSections.Images.ToString, GlobalMethods.EventType.End_Section.ToString.Replace("_", " "))
         End If
         WriteConversionLog(0, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, "End conversion", GlobalMethods.ConversionSections.Conversion.ToString, GlobalMethods.EventType.End_Conversion.ToString.Replace("_", " "))
@@ -598,8 +598,8 @@ Public Class frmMain
         End If
         ' The destination connection is closed last, after every section that used it has
         ' finished.
-        linq.Close()
-        linq.Dispose()
+        sqlDestConnection.Close()
+        sqlDestConnection.Dispose()
         End Try
 
     End Sub
@@ -657,12 +657,11 @@ Public Class frmMain
     ''' </summary>
     Sub CreateDocCountReport()
 
-        Dim linq As New SqlClient.SqlConnection
+        Dim sqlDestConnection As New SqlClient.SqlConnection
         Dim dbServer As String
         Dim dbName As String
 
         Dim dbConnString As String
-        Dim myCmd As New SqlClient.SqlCommand
         Dim logpath As String
 
         dbServer = txtDestSql.Text
@@ -671,30 +670,29 @@ Public Class frmMain
         dbConnString = "Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;"
         dbConnString = Replace(Replace(dbConnString, "[database]", dbName), "[server]", dbServer)
 
-        linq.ConnectionString = dbConnString
-        linq.Open()
+        sqlDestConnection.ConnectionString = dbConnString
+        sqlDestConnection.Open()
 
         logpath = txtLogFolder.Text
 
 
         Me.Cursor = Cursors.WaitCursor
         Try
-            GlobalMethods.DoDocCountsReport(linq, logpath)
+            GlobalMethods.DoDocCountsReport(sqlDestConnection, logpath)
         Finally
             Me.Cursor = Cursors.Default
-            linq.Close()
-            linq.Dispose()
+            sqlDestConnection.Close()
+            sqlDestConnection.Dispose()
         End Try
     End Sub
 
     Sub CreateMarriageLicenseReport()
 
-        Dim linq As New SqlClient.SqlConnection
+        Dim sqlDestConnection As New SqlClient.SqlConnection
         Dim dbServer As String
         Dim dbName As String
 
         Dim dbConnString As String
-        Dim myCmd As New SqlClient.SqlCommand
         Dim logpath As String
 
         dbServer = txtDestSql.Text
@@ -703,30 +701,29 @@ Public Class frmMain
         dbConnString = "Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;"
         dbConnString = Replace(Replace(dbConnString, "[database]", dbName), "[server]", dbServer)
 
-        linq.ConnectionString = dbConnString
-        linq.Open()
+        sqlDestConnection.ConnectionString = dbConnString
+        sqlDestConnection.Open()
 
         logpath = txtLogFolder.Text
 
 
         Me.Cursor = Cursors.WaitCursor
         Try
-            GlobalMethods.DoMarriageLicenseBalanceReport(linq, logpath)
+            GlobalMethods.DoMarriageLicenseBalanceReport(sqlDestConnection, logpath)
         Finally
             Me.Cursor = Cursors.Default
-            linq.Close()
-            linq.Dispose()
+            sqlDestConnection.Close()
+            sqlDestConnection.Dispose()
         End Try
     End Sub
 
     Sub CreateTitlesReport()
 
-        Dim linq As New SqlClient.SqlConnection
+        Dim sqlDestConnection As New SqlClient.SqlConnection
         Dim dbServer As String
         Dim dbName As String
 
         Dim dbConnString As String
-        Dim myCmd As New SqlClient.SqlCommand
         Dim logpath As String
 
         dbServer = txtDestSql.Text
@@ -735,19 +732,19 @@ Public Class frmMain
         dbConnString = "Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;"
         dbConnString = Replace(Replace(dbConnString, "[database]", dbName), "[server]", dbServer)
 
-        linq.ConnectionString = dbConnString
-        linq.Open()
+        sqlDestConnection.ConnectionString = dbConnString
+        sqlDestConnection.Open()
 
         logpath = txtLogFolder.Text
 
 
         Me.Cursor = Cursors.WaitCursor
         Try
-            GlobalMethods.DoTitlesBalancingReport(linq, logpath)
+            GlobalMethods.DoTitlesBalancingReport(sqlDestConnection, logpath)
         Finally
             Me.Cursor = Cursors.Default
-            linq.Close()
-            linq.Dispose()
+            sqlDestConnection.Close()
+            sqlDestConnection.Dispose()
         End Try
     End Sub
 
@@ -757,12 +754,11 @@ Public Class frmMain
     ''' </summary>
     Sub CreateConversionReport()
 
-        Dim linq As New SqlClient.SqlConnection
+        Dim sqlDestConnection As New SqlClient.SqlConnection
         Dim dbServer As String
         Dim dbName As String
 
         Dim dbConnString As String
-        Dim myCmd As New SqlClient.SqlCommand
         Dim logpath As String
 
         dbServer = txtDestSql.Text
@@ -771,8 +767,8 @@ Public Class frmMain
         dbConnString = "Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;"
         dbConnString = Replace(Replace(dbConnString, "[database]", dbName), "[server]", dbServer)
 
-        linq.ConnectionString = dbConnString
-        linq.Open()
+        sqlDestConnection.ConnectionString = dbConnString
+        sqlDestConnection.Open()
 
         logpath = txtLogFolder.Text
 
@@ -782,11 +778,11 @@ Public Class frmMain
 
 
         Try
-            GlobalMethods.DoConversionReport(linq, logpath, sta)
+            GlobalMethods.DoConversionReport(sqlDestConnection, logpath, sta)
         Finally
             Me.Cursor = Cursors.Default
-            linq.Close()
-            linq.Dispose()
+            sqlDestConnection.Close()
+            sqlDestConnection.Dispose()
         End Try
     End Sub
 
@@ -796,12 +792,11 @@ Public Class frmMain
     ''' </summary>
     Sub FindDocsWithoutImages()
 
-        Dim linq As New SqlClient.SqlConnection
+        Dim sqlDestConnection As New SqlClient.SqlConnection
         Dim dbServer As String
         Dim dbName As String
 
         Dim dbConnString As String
-        Dim myCmd As New SqlClient.SqlCommand
 
         dbServer = txtDestSql.Text
         dbName = txtDestDatabase.Text
@@ -809,8 +804,8 @@ Public Class frmMain
         dbConnString = "Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;"
         dbConnString = Replace(Replace(dbConnString, "[database]", dbName), "[server]", dbServer)
 
-        linq.ConnectionString = dbConnString
-        linq.Open()
+        sqlDestConnection.ConnectionString = dbConnString
+        sqlDestConnection.Open()
 
         ' The storage helper's connection string is set here as well, because this runs outside
         ' Convert, the other place shown that sets it.
@@ -821,11 +816,11 @@ Public Class frmMain
 
 
         Try
-            GlobalMethods.FindDocumentsWithoutImages(linq, sta)
+            GlobalMethods.FindDocumentsWithoutImages(sqlDestConnection, sta)
         Finally
             Me.Cursor = Cursors.Default
-            linq.Close()
-            linq.Dispose()
+            sqlDestConnection.Close()
+            sqlDestConnection.Dispose()
         End Try
     End Sub
 
@@ -853,14 +848,14 @@ Public Class frmMain
     ''' </summary>
     Private Sub CheckSourceToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles CheckSourceToolStripMenuItem.Click
         Dim strConnect As String
-        Dim SqlPackageText As String
+        Dim SqlDatabaseText As String
         Dim SqlServerText As String
         Dim blnError As Boolean
 
         SqlServerText = txtSrcServer.Text
-        SqlPackageText = txtSrcData.Text
+        SqlDatabaseText = txtSrcData.Text
         strConnect = "Provider=SQLOLEDB.1;Persist Security Info=False;Integrated Security=SSPI;Initial Catalog=[database];Data Source=[server];"
-        strConnect = Replace(Replace(strConnect, "[database]", SqlPackageText), "[server]", SqlServerText)
+        strConnect = Replace(Replace(strConnect, "[database]", SqlDatabaseText), "[server]", SqlServerText)
 
         Dim cnOLE As New OleDb.OleDbConnection
 
@@ -888,21 +883,21 @@ Public Class frmMain
     Private Sub CheckDestinationToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles CheckDestinationToolStripMenuItem.Click
         Dim strConnect As String
         Dim SqlServer As String
-        Dim SqlPackage As String
+        Dim SqlDatabase As String
         Dim blnError As Boolean
 
         SqlServer = txtDestSql.Text
-        SqlPackage = txtDestDatabase.Text
+        SqlDatabase = txtDestDatabase.Text
         strConnect = "Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;"
-        strConnect = Replace(Replace(strConnect, "[database]", SqlPackage), "[server]", SqlServer)
+        strConnect = Replace(Replace(strConnect, "[database]", SqlDatabase), "[server]", SqlServer)
 
-        Dim cnOLE As New SqlClient.SqlConnection
+        Dim cnSql As New SqlClient.SqlConnection
 
-        cnOLE.ConnectionString = strConnect
+        cnSql.ConnectionString = strConnect
 
         Try
-            cnOLE.Open()
-            cnOLE.Close()
+            cnSql.Open()
+            cnSql.Close()
         Catch ex As Exception
             blnError = True
         End Try
@@ -966,14 +961,14 @@ Public Class frmMain
     ''' </summary>
     Private Sub CheckSourceToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles CheckSourceToolStripMenuItem1.Click
         Dim strConnect As String
-        Dim SqlPackageText As String
+        Dim SqlDatabaseText As String
         Dim SqlServerText As String
         Dim blnError As Boolean
 
         SqlServerText = txtSrcServer.Text
-        SqlPackageText = txtSrcData.Text
+        SqlDatabaseText = txtSrcData.Text
         strConnect = "Provider=SQLOLEDB.1;Persist Security Info=False;Integrated Security=SSPI;Initial Catalog=[database];Data Source=[server];"
-        strConnect = Replace(Replace(strConnect, "[database]", SqlPackageText), "[server]", SqlServerText)
+        strConnect = Replace(Replace(strConnect, "[database]", SqlDatabaseText), "[server]", SqlServerText)
 
         Dim cnOLE As New OleDb.OleDbConnection
 
@@ -1001,21 +996,21 @@ Public Class frmMain
     Private Sub CheckDestinationToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles CheckDestinationToolStripMenuItem1.Click
         Dim strConnect As String
         Dim SqlServer As String
-        Dim SqlPackage As String
+        Dim SqlDatabase As String
         Dim blnError As Boolean
 
         SqlServer = txtDestSql.Text
-        SqlPackage = txtDestDatabase.Text
+        SqlDatabase = txtDestDatabase.Text
         strConnect = "Data Source=[server];Initial Catalog=[database];Integrated Security=SSPI;"
-        strConnect = Replace(Replace(strConnect, "[database]", SqlPackage), "[server]", SqlServer)
+        strConnect = Replace(Replace(strConnect, "[database]", SqlDatabase), "[server]", SqlServer)
 
-        Dim cnOLE As New SqlClient.SqlConnection
+        Dim cnSql As New SqlClient.SqlConnection
 
-        cnOLE.ConnectionString = strConnect
+        cnSql.ConnectionString = strConnect
 
         Try
-            cnOLE.Open()
-            cnOLE.Close()
+            cnSql.Open()
+            cnSql.Close()
         Catch ex As Exception
             blnError = True
         End Try
