@@ -54,9 +54,9 @@ Partial Module modMain
                     ' selects department 3 but "UCC" alone does not. Every other code stays in
                     ' department 1.
                     If (instrumentCode.Contains(" UCC") Or instrumentCode = "UCC FS") Then departmentID = 3 ' commercial UCC changes feebook
-                    Dim vQVal = "INSERT INTO DeptInstruments (DeptID, InstrumentId) " & _
-                                 "VALUES (" & departmentID & "," & instrumentID & ")"
-                    query.CommandText = vQVal
+                    Dim commandText = "INSERT INTO DeptInstruments (DeptID, InstrumentId) " & _
+                                      "VALUES (" & departmentID & "," & instrumentID & ")"
+                    query.CommandText = commandText
                     query.ExecuteNonQuery()
                 End If
             Catch ex As Exception
@@ -112,11 +112,10 @@ Partial Module modMain
     Public Sub ConvertSubdivisions(conSrc As Object, sqlDestConnection As SqlConnection)
         Dim recordTotal As Integer
         Dim table = New DataTable
-        Dim query = New SqlCommand
         Dim command As Object
         Dim adapter As Object
-        Dim selectCommand As String = String.Empty
-        Dim vQVal As String = String.Empty
+        Dim tableName As String = String.Empty
+        Dim commandText As String = String.Empty
 
         'If radDb is checked. Would be unchecked for SQL Server
         If frmMain.radDb.Checked Then
@@ -127,18 +126,16 @@ Partial Module modMain
             adapter = New OdbcDataAdapter
         End If
 
-        selectCommand = subdivisionsTable
+        tableName = subdivisionsTable
 
         command.Connection = conSrc
 
-        query.Connection = sqlDestConnection
-
         ' The table name is spliced into the query as is, so subdivisionsTable must be a valid
         ' table name for the source driver.
-        vQVal = "SELECT * FROM " & selectCommand
+        commandText = "SELECT * FROM " & tableName
 
         'execute SQL statement
-        command.CommandText = vQVal
+        command.CommandText = commandText
 
         'create new ODBCDataAdapter based on command object
         adapter.SelectCommand = command
@@ -161,7 +158,6 @@ Partial Module modMain
             ProcessSubdivisions(subdivDataReader, sqlDestConnection, status)
         Loop
         subdivDataReader.Close()
-        query.Dispose()
         command.Dispose()
     End Sub
 
@@ -223,26 +219,24 @@ Partial Module modMain
     Public Sub ConvertTitleBodyTypes(conSrc As Object, sqlDestConnection As SqlConnection)
         Dim recordTotal As Integer
         Dim table = New DataTable
-        Dim query = New SqlCommand
         Dim command As Object
         Dim adapter As Object
-        Dim selectCommand As String = String.Empty
-        Dim vQVal As String = String.Empty
+        Dim tableName As String = String.Empty
+        Dim commandText As String = String.Empty
 
         ' Body types always read through ODBC, whatever radDb says, and the reader is typed as
         ' OdbcDataReader, so conSrc must be an ODBC connection here.
         command = New OdbcCommand
         adapter = New OdbcDataAdapter
 
-        selectCommand = titleBodyTable
+        tableName = titleBodyTable
 
         command.Connection = conSrc
-        query.Connection = sqlDestConnection
         ' The ORDER BY column is fixed as BodyDesc whatever bodyDescField holds, so the source
         ' table must have that column.
-        vQVal = "SELECT * FROM " & selectCommand & " ORDER BY BodyDesc "
+        commandText = "SELECT * FROM " & tableName & " ORDER BY BodyDesc "
         'execute SQL statement
-        command.CommandText = vQVal
+        command.CommandText = commandText
         'create new ODBCDataAdapter based on command object
         adapter.SelectCommand = command
         'fill table/dataset with records from mdf
@@ -261,7 +255,6 @@ Partial Module modMain
             Loop
         Finally
             titleBodyDataReader.Close()
-            query.Dispose()
             command.Dispose()
         End Try
     End Sub
@@ -286,7 +279,7 @@ Partial Module modMain
             conversionLogs.Add(New ConversionLog() With {
                     .DocNumber = String.Empty,
                     .ConversionSection = conversionLogTemplate.ConversionSection,
-                    .Type = 3,
+                    .Type = ConversionLog.LogType.Information,
                     .Comment = "Truncating Title Body Type Code",
                     .Exception = "Body Type Code value is longer than 6 characters, truncating this value",
                     .OriginalValue = bodyCode,
@@ -300,7 +293,7 @@ Partial Module modMain
             conversionLogs.Add(New ConversionLog() With {
                                .DocNumber = String.Empty,
                                .ConversionSection = conversionLogTemplate.ConversionSection,
-                               .Type = 3,
+                               .Type = ConversionLog.LogType.Information,
                                .Comment = "Truncating Title Body Type Desc",
                                .Exception = "Body Type Desc value is longer than 30 characters, truncating this value",
                                .OriginalValue = bodyDescription,
@@ -311,9 +304,9 @@ Partial Module modMain
 
         ' A body type whose code is already there is not added again, so a rerun adds no
         ' duplicates; a new one is marked active with VIN check off.
-        Dim vQVal = "INSERT INTO TitleBodyTypes (Code, Name, Active, UseVinCheck) VALUES (@Code, @Name, 1, 0)"
+        Dim commandText = "INSERT INTO TitleBodyTypes (Code, Name, Active, UseVinCheck) VALUES (@Code, @Name, 1, 0)"
 
-        query.CommandText = vQVal
+        query.CommandText = commandText
         query.Parameters.AddWithValue("@Code", bodyCode)
         query.Parameters.AddWithValue("@Name", bodyDescription)
         ' This method has no Try, so a failed insert leaves ProcessTitleBody and stops the body
@@ -329,14 +322,6 @@ Partial Module modMain
 
 #Region "Title Brands"
     Public Sub ConvertTitleBrandTypes(conSrc As Object, sqlDestConnection As SqlConnection)
-        Dim table = New DataTable
-        Dim query = New SqlCommand
-
-        Dim selectCommand As String = String.Empty
-        Dim vQVal As String = String.Empty
-
-        query.Connection = sqlDestConnection
-
         'There are only 7 unique brands in the source data, so ignoring conversion of these.
         InsertTitleBrand(sqlDestConnection, "*", 0, "*")
         InsertTitleBrand(sqlDestConnection, "D", 1, "D")
@@ -345,15 +330,14 @@ Partial Module modMain
         InsertTitleBrand(sqlDestConnection, "R", 4, "R")
         InsertTitleBrand(sqlDestConnection, "S", 5, "S")
         InsertTitleBrand(sqlDestConnection, "X", 6, "X")
-        query.Dispose()
     End Sub
 
     Public Sub InsertTitleBrand(sqlDestConnection As SqlConnection, alpha As String, code As Integer, name As String)
         Dim query As New SqlCommand
         query.Connection = sqlDestConnection
 
-        Dim vQVal = "INSERT INTO TitleBrands (Alpha, Name, Code, Active) VALUES (@Alpha, @Name, @Code, 1)"
-        query.CommandText = vQVal
+        Dim commandText = "INSERT INTO TitleBrands (Alpha, Name, Code, Active) VALUES (@Alpha, @Name, @Code, 1)"
+        query.CommandText = commandText
         ' A null value would leave the parameter unset and the insert would fail, so null becomes
         ' an empty string.
         query.Parameters.AddWithValue("@Alpha", If(alpha, String.Empty))
@@ -368,26 +352,24 @@ Partial Module modMain
     Public Sub ConvertTitleMakes(conSrc As Object, sqlDestConnection As SqlConnection)
         Dim recordTotal As Integer
         Dim table = New DataTable
-        Dim query = New SqlCommand
         Dim command As Object
         Dim adapter As Object
-        Dim selectCommand As String = String.Empty
-        Dim vQVal As String = String.Empty
+        Dim tableName As String = String.Empty
+        Dim commandText As String = String.Empty
 
         ' Makes always read through ODBC and the reader is typed as OdbcDataReader, so conSrc must
         ' be an ODBC connection here.
         command = New OdbcCommand
         adapter = New OdbcDataAdapter
 
-        selectCommand = titleMakeTable
+        tableName = titleMakeTable
 
         command.Connection = conSrc
-        query.Connection = sqlDestConnection
         ' The ORDER BY column is fixed as VMMAK whatever vehicleMakeField holds, so the source
         ' table must have that column.
-        vQVal = "SELECT * FROM " & selectCommand & " ORDER BY VMMAK "
+        commandText = "SELECT * FROM " & tableName & " ORDER BY VMMAK "
         'execute SQL statement
-        command.CommandText = vQVal
+        command.CommandText = commandText
         'create new ODBCDataAdapter based on command object
         adapter.SelectCommand = command
         'fill table/dataset with records from mdf
@@ -404,7 +386,6 @@ Partial Module modMain
             ProcessTitleMakes(titleMakesDataReader, sqlDestConnection, status)
         Loop
         titleMakesDataReader.Close()
-        query.Dispose()
         command.Dispose()
     End Sub
 
@@ -416,16 +397,16 @@ Partial Module modMain
 
         status.UpdateStatus("Converting Title Makes: " & titleMakeCode)
 
-        Dim vCase = New SqlCommand
-        vCase.Connection = sqlDestConnection
+        Dim query = New SqlCommand
+        query.Connection = sqlDestConnection
 
         'check for vmmak code if exists first
-        Dim cVal As String = "SELECT count(*) FROM TitleMakes WHERE Code = @Code"
-        vCase.CommandText = cVal
+        Dim countText As String = "SELECT count(*) FROM TitleMakes WHERE Code = @Code"
+        query.CommandText = countText
         ' Null becomes an empty string so the parameter always has a value.
-        vCase.Parameters.AddWithValue("@Code", If(titleMakeCode, String.Empty))
+        query.Parameters.AddWithValue("@Code", If(titleMakeCode, String.Empty))
         ' Concatenating "" turns a null result into an empty string, and Val("") gives 0.
-        Dim makeCount As Integer = Val(vCase.ExecuteScalar & "")
+        Dim makeCount As Integer = Val(query.ExecuteScalar & "")
 
         ' Only makes whose code is not already in TitleMakes are inserted, so repeated source
         ' codes produce one row.
@@ -438,7 +419,7 @@ Partial Module modMain
                 conversionLogs.Add(New ConversionLog() With {
                     .DocNumber = String.Empty,
                     .ConversionSection = conversionLogTemplate.ConversionSection,
-                    .Type = 3,
+                    .Type = ConversionLog.LogType.Information,
                     .Comment = "Truncating Title Make Code",
                     .Exception = "Make Code value is longer than 6 characters, truncating this value",
                     .OriginalValue = titleMakeCode,
@@ -460,7 +441,7 @@ Partial Module modMain
                 conversionLogs.Add(New ConversionLog() With {
                                        .DocNumber = String.Empty,
                                        .ConversionSection = conversionLogTemplate.ConversionSection,
-                                       .Type = 3,
+                                       .Type = ConversionLog.LogType.Information,
                                        .Comment = "Truncating Title Make Desc",
                                        .Exception = "Make Desc value is longer than 30 characters, truncating this value",
                                        .OriginalValue = titleMakeDescription,
@@ -469,14 +450,14 @@ Partial Module modMain
                 titleMakeDescription = titleMakeDescription.Substring(0, 30)
             End If
 
-            Dim vQVal = "INSERT INTO TitleMakes (Code, Name, Active) VALUES (@Code, @Name, 1)"
-            vCase.CommandText = vQVal
+            Dim commandText = "INSERT INTO TitleMakes (Code, Name, Active) VALUES (@Code, @Name, 1)"
+            query.CommandText = commandText
             ' The same command ran the count with @Code, so its parameters must be cleared first;
             ' adding @Code a second time to the same collection would make the insert fail.
-            vCase.Parameters.Clear()
-            vCase.Parameters.AddWithValue("@Code", titleMakeCode)
-            vCase.Parameters.AddWithValue("@Name", titleMakeDescription)
-            vCase.ExecuteNonQuery()
+            query.Parameters.Clear()
+            query.Parameters.AddWithValue("@Code", titleMakeCode)
+            query.Parameters.AddWithValue("@Name", titleMakeDescription)
+            query.ExecuteNonQuery()
         End If
 
         If conversionLogs.Any() Then

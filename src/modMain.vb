@@ -752,12 +752,8 @@ Partial Module modMain
     ''' </summary>
     Sub ConvertInstruments(ByVal conSrc As Odbc.OdbcConnection, ByVal sqlDestConnection As SqlClient.SqlConnection)
 
-        Dim sInstrumentCode As String
-        Dim sInstrumentName As String
         Dim table As New DataTable
-        Dim command As New SqlCommand
         Dim iNumOfRows As Integer
-        Dim iRowCount As Integer
         Dim myStatus As Status
         Dim dataReader As Odbc.OdbcDataReader
         Dim tableName As String = String.Empty
@@ -766,7 +762,7 @@ Partial Module modMain
         ' Held as Object rather than OdbcCommand, so every member used on it is late bound. A
         ' misspelt member compiles and only fails when that line runs. The adapter below is
         ' declared the same way.
-        Dim connection As Object = New Odbc.OdbcCommand
+        Dim odbcSrcCommand As Object = New Odbc.OdbcCommand
         Dim adp As Object = New Odbc.OdbcDataAdapter
 
         ' With the default settings this is the text file name lrpcoi.csv. The name is spliced
@@ -774,9 +770,7 @@ Partial Module modMain
         ' name.
         tableName = instrumentsTable
 
-        connection.Connection = conSrc
-
-        command.Connection = sqlDestConnection
+        odbcSrcCommand.Connection = conSrc
 
         ' Clearing here, before any query runs, means the lists are empty even when the query
         ' below throws.
@@ -791,12 +785,12 @@ Partial Module modMain
                         & " FROM " & tableName _
                         & " ORDER BY " & instrumentCodeField & "," & instrumentNameField
 
-        connection.CommandText = commandText
+        odbcSrcCommand.CommandText = commandText
 
         ' Fill runs the query once only to learn the row count for Status. The reader below runs
         ' the same command text a second time to do the actual work, so the total shown comes from
         ' a separate execution than the rows processed.
-        adp.SelectCommand = connection
+        adp.SelectCommand = odbcSrcCommand
         adp.Fill(table)
 
         ' When the source has no matching rows this is 0. The first Read below then returns False,
@@ -807,7 +801,7 @@ Partial Module modMain
         ' ExecuteReader requires conSrc to be open. Fill opens a closed connection for itself and
         ' closes it again afterwards. So a caller passing a closed connection gets through Fill
         ' but fails at this line.
-        dataReader = connection.executeReader
+        dataReader = odbcSrcCommand.executeReader
 
         ' The cancel box is checked only between rows, so a row already inside ProcessInstruments
         ' runs to completion. And evaluates both operands, so Read has already advanced when
@@ -828,10 +822,9 @@ Partial Module modMain
             ' the same connection.
             dataReader.Close()
 
-            ' Only the two command objects are disposed here. conSrc and sqlDestConnection are left
+            ' Only the command is disposed here. conSrc and sqlDestConnection are left
             ' open for the caller, which owns them and may reuse them for further conversions.
-            command.Dispose()
-            connection.Dispose()
+            odbcSrcCommand.Dispose()
         End Try
 
 
