@@ -18,7 +18,6 @@ Partial Module modMain
     Public Sub ConvertTitleModels(conSrc As Object, sqlDestConnection As SqlConnection)
 
         Dim dataTable As New DataTable
-        Dim sqlDestCommand As New SqlCommand
 
         Dim odbcSrcCommand
         Dim odbcDataAdapter
@@ -36,7 +35,6 @@ Partial Module modMain
 
         '/* Connections */
         odbcSrcCommand.Connection = conSrc
-        sqlDestCommand.Connection = sqlDestConnection
 
         ' Rows are sorted by CODE because each model's inserted Code is its position in this
         ' order, not the source CODE value.
@@ -76,7 +74,6 @@ Partial Module modMain
         Finally
             odbcDataReader.Close()
 
-            sqlDestCommand.Dispose()
             odbcSrcCommand.Dispose()
         End Try
 
@@ -142,14 +139,6 @@ Partial Module modMain
     ''' </summary>
     Public Sub ConvertTitleOdometerFlags(conSrc As Object, sqlDestConnection As SqlConnection)
 
-        Dim dataTable As New DataTable
-        Dim sqlDestCommand As New SqlCommand
-
-        Dim strSQL = String.Empty
-        Dim table = String.Empty
-
-        sqlDestCommand.Connection = sqlDestConnection
-
         ' Each call adds a row whose Code and Name are both the flag letter, unless that code is
         ' already there.
         InsertTitleOdometerFlags(sqlDestConnection, "A")
@@ -162,9 +151,6 @@ Partial Module modMain
 
 
         InsertTitleOdometerFlags(sqlDestConnection, "U")
-
-
-        sqlDestCommand.Dispose()
 
     End Sub
 
@@ -193,7 +179,6 @@ Partial Module modMain
         Dim odbcSrcCountCommand
         Dim odbcDataAdapter
         Dim conversionLogs As New List(Of ConversionLog)
-        Dim log As New ConversionLog
 
 
         Dim strSQL = String.Empty
