@@ -82,7 +82,7 @@ Partial Module modMain
                 Throw New GlobalMethods.DataFormatException("Document Number has spaces in it so we know we need to fix them")
             End If
 
-            Dim mapFound = 0
+            Dim instrumentID = 0
 
             'Clean up doctype name
             Dim docTypeCode As String = String.Empty
@@ -112,96 +112,94 @@ Partial Module modMain
                         ' "addend contract" takes the same branch. These codes are looked up by
                         ' full instrument name instead of by code.
                         instName = "ADDENDUM TO CONTRACT"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "ADDEND OGL" Then
                         instName = "ADDENDUM TO OIL & GAS LEASE"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "AFFID" Then
                         instName = "AFFIDAVIT"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "AFFID RATIF" Then
                         instName = "AFFID RATIFICATION"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "CONSENT SUBD" Then
                         instName = "CONSENT SUBDIVIDE"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "COMMUNITIZ AGRE" Then
                         instName = "COMMUNITIZATION AGREEMENT"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "CORR DESCRIP" Then
                         instName = "CORRECT DESCRIPTION LEASE"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "DECREEE DISTR" Then
                         instName = "DECREE DISTRIBUTION"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "LETTERS" Then
                         instName = "LETTER"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "PR REL EASE" Then
                         instName = "Partial RELEASE EASEMENT"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "SUPP ASSN CONV" Then
                         instName = "SUPPL ASSN CONV B/SALELAT"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "SUPP CERT SALE" Then
                         instName = "SUPPLEMENT CERTIFICATE SALE"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "SUPP MTG" Then
                         instName = "SUPPLEMENTAL MORTGAGE"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "SUPP OPER AGREE" Then
                         instName = "SUPPLEMENT TO OPERATING AGREE"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     ElseIf instCode = "SUPP PIPE EASE" Then
                         instName = "SUPPLEMENT PIPELINE EASE & R/W"
-                        mapFound = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
+                        instrumentID = GlobalMethods.GetInstIDByName(sqlDestConnection, instName)
                         Call validator.setInstrumentName(sqlDestConnection, instName, logsList, conversionLog)
 
                     Else
                         ' Codes not listed above are looked up by code as they stand.
-                        mapFound = GlobalMethods.GetInstIDByCode(sqlDestConnection, instCode)
+                        instrumentID = GlobalMethods.GetInstIDByCode(sqlDestConnection, instCode)
                         Call validator.setInstrumentCode(sqlDestConnection, instCode, logsList, conversionLog)
                     End If
 
                     ' A zero id means neither lookup found an instrument. One is then created,
                     ' linked to an office and logged before the record continues.
-                    If mapFound = 0 Then
-
-                        Dim docCode As String = instCode
+                    If instrumentID = 0 Then
 
                         'Create new instruments
-                        Call CreateNewInstruments(docCode, GlobalMethods.GetDataField(dataReader, docInstCodeField), status)
+                        Call CreateNewInstruments(instCode, GlobalMethods.GetDataField(dataReader, docInstCodeField), status)
 
                         'Get the new instrument id
-                        mapFound = GlobalMethods.GetNewRecordID(sqlDestConnection, "Instruments")
+                        instrumentID = GlobalMethods.GetNewRecordID(sqlDestConnection, "Instruments")
 
                         'We need to relate it to the Quatelor office
                         Dim cmdDeptInst As New SqlCommand With {
@@ -219,7 +217,7 @@ Partial Module modMain
                         strDeptInst = "INSERT INTO DeptInstruments (DeptID, InstrumentId) VALUES (@DeptID, @InstrumentId)"
                         cmdDeptInst.CommandText = strDeptInst
                         cmdDeptInst.Parameters.AddWithValue("@DeptID", 1)
-                        cmdDeptInst.Parameters.AddWithValue("@InstrumentId", mapFound)
+                        cmdDeptInst.Parameters.AddWithValue("@InstrumentId", instrumentID)
                         Try
                             cmdDeptInst.ExecuteNonQuery()
                             If officeID <> 1 Then
@@ -511,10 +509,9 @@ Partial Module modMain
                     docId = GlobalMethods.GetNewRecordID(sqlDestConnection, "Documents")
 
                     'Create a new doc-id -> source doc id conversion key
-                    Dim convDocId As String = documentNumber
                     ' The key ties the new DocID to the cleaned source document number. Department
                     ' is stored as text, e.g. "1".
-                    Dim convKey As ConversionStorage.Domain.ConversionKey = New ConversionStorage.Domain.ConversionKey() With {.DocID = docId, .DocumentID = convDocId, .Department = depID.ToString(), .AttachmentID = String.Empty}
+                    Dim convKey As ConversionStorage.Domain.ConversionKey = New ConversionStorage.Domain.ConversionKey() With {.DocID = docId, .DocumentID = documentNumber, .Department = depID.ToString(), .AttachmentID = String.Empty}
                     'Insert the conversion key
                     DataController.ConversionKeyProvider.StoreConversionKey(convKey)
 
