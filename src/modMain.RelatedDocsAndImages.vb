@@ -28,60 +28,58 @@ Partial Module modMain
     ''' </summary>
     Public Sub ConvertRelatedDocs(ByVal conSrc As Object, ByVal sqlDestConnection As SqlConnection)
         Dim dt As New DataTable
-        Dim sqlComm As New SqlClient.SqlCommand
-        Dim accessCommand As Object
-        Dim accessCommand2 As Object
-        Dim odbcDataAdapter As Object
+        Dim sourceCommand As Object
+        Dim countCommand As Object
+        Dim dataAdapter As Object
         Dim tableName As String = String.Empty
-        Dim accessCount As String
+        Dim commandText As String
         Dim totalRecords As Integer = 0
 
         If frmMain.radDb.Checked Then
-            accessCommand = New OleDbCommand
-            accessCommand2 = New OleDbCommand
-            odbcDataAdapter = New OleDbDataAdapter
+            sourceCommand = New OleDbCommand
+            countCommand = New OleDbCommand
+            dataAdapter = New OleDbDataAdapter
         Else
-            accessCommand = New OdbcCommand
-            accessCommand2 = New OdbcCommand
-            odbcDataAdapter = New OdbcDataAdapter
+            sourceCommand = New OdbcCommand
+            countCommand = New OdbcCommand
+            dataAdapter = New OdbcDataAdapter
         End If
 
         tableName = relatedDocsTable
-        accessCommand.Connection = conSrc
-        accessCommand2.Connection = conSrc
-        sqlComm.Connection = sqlDestConnection
-        accessCount = "SELECT * FROM " & tableName
-        accessCommand.CommandText = accessCount
+        sourceCommand.Connection = conSrc
+        countCommand.Connection = conSrc
+        commandText = "SELECT * FROM " & tableName
+        sourceCommand.CommandText = commandText
 
         Dim status As Status
 
         'Use Record count for the status bar if in click once mode and for users that select recordcount button -- use data table if execute from network share and selected the data table button
         If (System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed) Or Not frmMain.chkDataTable.Checked Then
-            accessCommand2.CommandText = "SELECT COUNT(*) FROM " & tableName
+            countCommand.CommandText = "SELECT COUNT(*) FROM " & tableName
             ' Appending "" turns a null scalar into an empty string, so Val yields 0 instead of
             ' failing.
-            totalRecords = Val(accessCommand2.ExecuteScalar & "")
+            totalRecords = Val(countCommand.ExecuteScalar & "")
         Else
-            odbcDataAdapter.SelectCommand = accessCommand
+            dataAdapter.SelectCommand = sourceCommand
             ' A timeout of 0 means the fill waits indefinitely on large tables.
-            odbcDataAdapter.SelectCommand.CommandTimeout = 0
-            odbcDataAdapter.Fill(dt)
+            dataAdapter.SelectCommand.CommandTimeout = 0
+            dataAdapter.Fill(dt)
             totalRecords = dt.Rows.Count
         End If
         status = New Status(totalRecords)
 
 
         If frmMain.radDb.Checked Then
-            Dim odbdReader As OleDb.OleDbDataReader = accessCommand.executeReader()
+            Dim oleDbReader As OleDb.OleDbDataReader = sourceCommand.executeReader()
             ' Read data and display each row.
-            While odbdReader.Read And Not frmMain.CheckBoxCancel.Checked
+            While oleDbReader.Read And Not frmMain.CheckBoxCancel.Checked
                 status.incrementCount()
                 'No update status call for related docs yet
-                ProcessRelatedDocs(odbdReader, sqlDestConnection, status)
+                ProcessRelatedDocs(oleDbReader, sqlDestConnection, status)
             End While
-            odbdReader.Close()
+            oleDbReader.Close()
         Else
-            Dim odbcReader As Odbc.OdbcDataReader = accessCommand.executeReader()
+            Dim odbcReader As Odbc.OdbcDataReader = sourceCommand.executeReader()
             ' Read data and display each row.
             While odbcReader.Read And Not frmMain.CheckBoxCancel.Checked
                 status.incrementCount()
@@ -92,10 +90,9 @@ Partial Module modMain
         End If
 
         'Cleanup
-        sqlComm.Dispose()
-        accessCommand.Dispose()
-        accessCommand2.Dispose()
-        odbcDataAdapter.Dispose()
+        sourceCommand.Dispose()
+        countCommand.Dispose()
+        dataAdapter.Dispose()
     End Sub
 
     ''' <summary>
@@ -157,8 +154,7 @@ Partial Module modMain
 
                 If populateRelatedDoc Then
 
-                    Dim newRelDoc As New ConversionStorage.Domain.RelatedDocument
-                    newRelDoc = relDocsValidator.Validate()
+                    Dim newRelDoc As ConversionStorage.Domain.RelatedDocument = relDocsValidator.Validate()
 
                     relDocId = GetKeyId(sqlDestconnection, newRelDoc.RelatedDocNumber)
 
@@ -171,7 +167,7 @@ Partial Module modMain
                     End If
 
                     'Store record
-                    ConversionStorage.DataController.relatedDocs.StoreRelatedDoc(newRelDoc)
+                    ConversionStorage.DataController.RelatedDocs.StoreRelatedDoc(newRelDoc)
 
                 End If
 
@@ -183,9 +179,9 @@ Partial Module modMain
                                     .DocNumber = If(String.IsNullOrEmpty(DocNumber), "Unknown", DocNumber),
                                     .OriginalValue = String.Empty,
                                     .NewValue = String.Empty,
-                                    .exception = ex.Message,
-                                    .innerexception = String.Empty,
-                                    .comment = "Exception occurred writing related record",
+                                    .Exception = ex.Message,
+                                    .InnerException = String.Empty,
+                                    .Comment = "Exception occurred writing related record",
                                     .ConversionSection = GlobalMethods.ConversionSections.Related.ToString,
                                     .Type = GlobalMethods.EventType.Exception.ToString
                                 }
@@ -258,10 +254,7 @@ Partial Module modMain
             End Try
 
             Dim files As String() = Directory.GetFiles(folderBeingProcessed)
-            For Each sFile As String In files
-
-                Dim filespec As String
-                filespec = sFile
+            For Each filespec As String In files
 
                 'Make sure the file exists
                 If File.Exists(filespec) Then
@@ -329,14 +322,11 @@ Partial Module modMain
             ' The file list is captured before any splitting. The page files written into this
             ' folder below are therefore not picked up again as source files.
             Dim files As String() = Directory.GetFiles(folderBeingProcessed)
-            For Each sFile As String In files
+            For Each filespec As String In files
 
                 ' The count advances for every listed file, including ones that vanish before the
                 ' existence check, so it stays in step with getFileCount.
                 status.incrementCount()
-
-                Dim filespec As String
-                filespec = sFile
 
                 'Make sure the file exists
                 If File.Exists(filespec) Then
@@ -446,27 +436,27 @@ Partial Module modMain
     Public Sub ConvertImages(ByVal conSrc As Object, ByVal sqlDestConnection As SqlConnection)
         Dim dt As New DataTable
         Dim sqlComm As New SqlClient.SqlCommand
-        Dim accessCommand As Object
-        Dim accessCommand2 As Object
-        Dim odbcDataAdapter As Object
+        Dim sourceCommand As Object
+        Dim countCommand As Object
+        Dim dataAdapter As Object
         Dim tableName As String = String.Empty
-        Dim accessCount As String
+        Dim commandText As String
         Dim deptName As String = frmMain.cboDeptImageList.Text
         Dim totalRecords As Integer = 0
         Dim Exceptions As New List(Of ConversionStorage.Domain.ConversionLog)
 
         If frmMain.radDb.Checked Then
-            accessCommand = New OleDbCommand
-            accessCommand2 = New OleDbCommand
-            odbcDataAdapter = New OleDbDataAdapter
+            sourceCommand = New OleDbCommand
+            countCommand = New OleDbCommand
+            dataAdapter = New OleDbDataAdapter
         Else
-            accessCommand = New OdbcCommand
-            accessCommand2 = New OdbcCommand
-            odbcDataAdapter = New OdbcDataAdapter
+            sourceCommand = New OdbcCommand
+            countCommand = New OdbcCommand
+            dataAdapter = New OdbcDataAdapter
         End If
 
-        accessCommand.Connection = conSrc
-        accessCommand2.Connection = conSrc
+        sourceCommand.Connection = conSrc
+        countCommand.Connection = conSrc
         sqlComm.Connection = sqlDestConnection
 
         mWarning = False
@@ -488,8 +478,8 @@ Partial Module modMain
             copyMove = GlobalMethods.CopyOrMoveImage.CopyOverwrite
         End If
 
-        accessCount = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
-        sqlComm.CommandText = accessCount
+        commandText = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
+        sqlComm.CommandText = commandText
         ' The destination is resource_path followed by "\Images\", so "R:\Res" gives
         ' "R:\Res\Images\". If the option row is missing, the path is just "\Images\".
         Dim destImagesFolder As String = sqlComm.ExecuteScalar() & "\Images\"
@@ -511,37 +501,37 @@ Partial Module modMain
                 'Default so tableName is set
                 tableName = imagesTable
         End Select
-        accessCount = "SELECT * FROM " & tableName
-        accessCommand.CommandText = accessCount
+        commandText = "SELECT * FROM " & tableName
+        sourceCommand.CommandText = commandText
 
         Dim status As Status
 
         'Use Record count for the status bar if in click once mode and for users that select recordcount button -- use data table if execute from network share and selected the data table button
         If (System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed) Or Not frmMain.chkDataTable.Checked Then
-            accessCommand2.CommandText = "SELECT COUNT(*) FROM " & tableName
-            totalRecords = Val(accessCommand2.ExecuteScalar & "")
+            countCommand.CommandText = "SELECT COUNT(*) FROM " & tableName
+            totalRecords = Val(countCommand.ExecuteScalar & "")
         Else
-            odbcDataAdapter.SelectCommand = accessCommand
-            odbcDataAdapter.SelectCommand.CommandTimeout = 0
-            odbcDataAdapter.Fill(dt)
+            dataAdapter.SelectCommand = sourceCommand
+            dataAdapter.SelectCommand.CommandTimeout = 0
+            dataAdapter.Fill(dt)
             totalRecords = dt.Rows.Count
         End If
         status = New Status(totalRecords)
 
         If frmMain.radDb.Checked Then
-            Dim odbdReader As OleDb.OleDbDataReader = accessCommand.executeReader()
+            Dim oleDbReader As OleDb.OleDbDataReader = sourceCommand.executeReader()
             ' Read data and display each row.
-            While odbdReader.Read And Not frmMain.CheckBoxCancel.Checked
+            While oleDbReader.Read And Not frmMain.CheckBoxCancel.Checked
                 status.incrementCount()
 
-                status.UpdateStatus("Converting Images for Doc " & GlobalMethods.GetDataField(odbdReader, sImageDocumentNumField), False)
+                status.UpdateStatus("Converting Images for Doc " & GlobalMethods.GetDataField(oleDbReader, sImageDocumentNumField), False)
 
                 ' One exceptions list is shared by all rows of this run.
-                ProcessImages(odbdReader, sqlDestConnection, sqlComm, srcImagesFolder, destImagesFolder, copyMove, Exceptions)
+                ProcessImages(oleDbReader, sqlDestConnection, sqlComm, srcImagesFolder, destImagesFolder, copyMove, Exceptions)
             End While
-            odbdReader.Close()
+            oleDbReader.Close()
         Else
-            Dim odbcReader As Odbc.OdbcDataReader = accessCommand.executeReader()
+            Dim odbcReader As Odbc.OdbcDataReader = sourceCommand.executeReader()
             ' Read data and display each row.
             While odbcReader.Read And Not frmMain.CheckBoxCancel.Checked
                 status.incrementCount()
@@ -554,9 +544,9 @@ Partial Module modMain
         End If
 
         'Cleanup
-        accessCommand.Dispose()
+        sourceCommand.Dispose()
         sqlComm.Dispose()
-        accessCommand2.Dispose()
+        countCommand.Dispose()
 
     End Sub
 
