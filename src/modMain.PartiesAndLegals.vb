@@ -17,45 +17,45 @@ Partial Module modMain
     ''' </summary>
     Public Sub ConvertSourceRows(conSrc As Object, tableName As String, rowStep As Action(Of Object, Status))
         Dim dt As New DataTable
-        Dim accessCommand As Object
-        Dim accessCommand2 As Object
+        Dim sourceCommand As Object
+        Dim countCommand As Object
         Dim dataAdapter As Object
         Dim totalRecords As Integer = 0
 
         If frmMain.radDb.Checked Then
-            accessCommand = New OleDb.OleDbCommand
-            accessCommand2 = New OleDb.OleDbCommand
+            sourceCommand = New OleDb.OleDbCommand
+            countCommand = New OleDb.OleDbCommand
             dataAdapter = New OleDb.OleDbDataAdapter
         Else
-            accessCommand = New Odbc.OdbcCommand
-            accessCommand2 = New Odbc.OdbcCommand
+            sourceCommand = New Odbc.OdbcCommand
+            countCommand = New Odbc.OdbcCommand
             dataAdapter = New Odbc.OdbcDataAdapter
         End If
 
-        accessCommand.Connection = conSrc
-        accessCommand2.Connection = conSrc
-        accessCommand.CommandText = "SELECT * FROM " & tableName
+        sourceCommand.Connection = conSrc
+        countCommand.Connection = conSrc
+        sourceCommand.CommandText = "SELECT * FROM " & tableName
 
         If (System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed) Or Not frmMain.chkDataTable.Checked Then
-            accessCommand2.CommandText = "SELECT COUNT(*) FROM " & tableName
-            totalRecords = Val(accessCommand2.ExecuteScalar & "")
+            countCommand.CommandText = "SELECT COUNT(*) FROM " & tableName
+            totalRecords = Val(countCommand.ExecuteScalar & "")
         Else
-            dataAdapter.SelectCommand = accessCommand
+            dataAdapter.SelectCommand = sourceCommand
             dataAdapter.SelectCommand.CommandTimeout = 0
             dataAdapter.Fill(dt)
             totalRecords = dt.Rows.Count
         End If
         Dim status As New Status(totalRecords)
 
-        Dim dataReader As Object = accessCommand.ExecuteReader()
+        Dim dataReader As Object = sourceCommand.ExecuteReader()
         While dataReader.Read And Not frmMain.CheckBoxCancel.Checked
             status.incrementCount()
             rowStep(dataReader, status)
         End While
         dataReader.Close()
 
-        accessCommand.Dispose()
-        accessCommand2.Dispose()
+        sourceCommand.Dispose()
+        countCommand.Dispose()
     End Sub
 
     ''' <summary>
@@ -177,25 +177,25 @@ Partial Module modMain
                     secTract = ""
                 End If
 
-                Dim block As String = ""
+                Dim unit As String = ""
 
-                ' Unit values go to block (custom2) and tract values to firstTract (custom1). The
-                ' UNIT test runs first, so "UNIT-4" gives block "4" before the "U-" branch is
+                ' Unit values go to unit (custom2) and tract values to firstTract (custom1). The
+                ' UNIT test runs first, so "UNIT-4" gives unit "4" before the "U-" branch is
                 ' tried.
                 If firstTract.Contains("UNIT") Then
-                    block = firstTract.Replace("UNIT-", "").Replace("UNIT", "").Trim()
+                    unit = firstTract.Replace("UNIT-", "").Replace("UNIT", "").Trim()
                     firstTract = ""
                 ElseIf firstTract.StartsWith("U-") Or firstTract.StartsWith("UN-") Then
-                    ' Example: "U-5 TR-3" gives block "5" and firstTract "3".
-                    block = firstTract.Substring(firstTract.IndexOf("-") + 1)
-                    If block.Contains("TR") Then
-                        If block.Contains("TR-") Then
-                            secTract = block.Substring(block.IndexOf("TR-") + 3).Trim()
-                            block = block.Substring(0, block.IndexOf("TR-")).Replace(",", "").Trim
+                    ' Example: "U-5 TR-3" gives unit "5" and firstTract "3".
+                    unit = firstTract.Substring(firstTract.IndexOf("-") + 1)
+                    If unit.Contains("TR") Then
+                        If unit.Contains("TR-") Then
+                            secTract = unit.Substring(unit.IndexOf("TR-") + 3).Trim()
+                            unit = unit.Substring(0, unit.IndexOf("TR-")).Replace(",", "").Trim
                         Else
 
-                            secTract = block.Substring(block.IndexOf("TR") + 2).Trim()
-                            block = block.Substring(0, block.IndexOf("TR")).Replace(",", "").Trim
+                            secTract = unit.Substring(unit.IndexOf("TR") + 2).Trim()
+                            unit = unit.Substring(0, unit.IndexOf("TR")).Replace(",", "").Trim
                         End If
 
                         firstTract = secTract
@@ -203,8 +203,8 @@ Partial Module modMain
 
                     End If
                 ElseIf firstTract.StartsWith("TR-") And firstTract.Contains("UN-") Then
-                    ' Example: "TR-3,UN-5" gives block "5" and firstTract "3".
-                    block = firstTract.Substring(firstTract.IndexOf("UN-") + 3).Trim()
+                    ' Example: "TR-3,UN-5" gives unit "5" and firstTract "3".
+                    unit = firstTract.Substring(firstTract.IndexOf("UN-") + 3).Trim()
                     firstTract = firstTract.Substring(3).Trim()
                     firstTract = firstTract.Substring(0, firstTract.IndexOf("UN-")).Replace(",", "").Trim()
                 ElseIf firstTract.Contains("TR") Then
@@ -218,37 +218,37 @@ Partial Module modMain
                 End If
 
 
-                Dim lotBlock1 = GlobalMethods.GetDataField(dataReader, legalLotField)
+                Dim lotText = GlobalMethods.GetDataField(dataReader, legalLotField)
                 ' The lot field may carry a building, unit or tract instead of a lot. The value is
                 ' moved out and the field cleared so it is not stored as a lot. A tract is taken
                 ' only when none was found earlier.
-                If lotBlock1.contains("BLDG") Then
-                    bldg = lotBlock1.trim()
-                    lotBlock1 = ""
-                ElseIf lotBlock1.contains("UNIT") Then
-                    block = lotBlock1.replace("UNIT", "").trim()
-                    lotBlock1 = ""
-                ElseIf lotBlock1.contains("TR") Then
+                If lotText.Contains("BLDG") Then
+                    bldg = lotText.Trim()
+                    lotText = ""
+                ElseIf lotText.Contains("UNIT") Then
+                    unit = lotText.Replace("UNIT", "").Trim()
+                    lotText = ""
+                ElseIf lotText.Contains("TR") Then
                     If String.IsNullOrEmpty(firstTract) Then
-                        firstTract = lotBlock1.replace("TR.", "").replace("TR-", "").replace("TR", "").trim()
-                        lotBlock1 = ""
+                        firstTract = lotText.Replace("TR.", "").Replace("TR-", "").Replace("TR", "").Trim()
+                        lotText = ""
                     End If
                 End If
 
-                ' "BLK" is stripped before the tests below. A UNIT found here replaces any block
+                ' "BLK" is stripped before the tests below. A UNIT found here replaces any unit
                 ' set from the tract or lot fields.
-                Dim lotBlock2 = GlobalMethods.GetDataField(dataReader, legalBlockField).replace("BLK", "")
+                Dim blockText = GlobalMethods.GetDataField(dataReader, legalBlockField).Replace("BLK", "")
 
-                If lotBlock2.contains("BLDG") Then
-                    bldg = lotBlock2.trim()
-                    lotBlock2 = ""
-                ElseIf lotBlock2.contains("UNIT") Then
-                    block = lotBlock2.replace("UNIT", "").replace("-", "").trim()
-                    lotBlock2 = ""
-                ElseIf lotBlock2.contains("TR") Then
+                If blockText.Contains("BLDG") Then
+                    bldg = blockText.Trim()
+                    blockText = ""
+                ElseIf blockText.Contains("UNIT") Then
+                    unit = blockText.Replace("UNIT", "").Replace("-", "").Trim()
+                    blockText = ""
+                ElseIf blockText.Contains("TR") Then
                     If String.IsNullOrEmpty(firstTract) Then
-                        firstTract = lotBlock2.replace("TR.", "").replace("TR-", "").replace("TR", "").trim()
-                        lotBlock2 = ""
+                        firstTract = blockText.Replace("TR.", "").Replace("TR-", "").Replace("TR", "").Trim()
+                        blockText = ""
                     End If
                 End If
 
@@ -260,82 +260,75 @@ Partial Module modMain
                     End If
                 End If
 
-                ' Declaring one slot and then resizing to -1 leaves an empty array. Each append
-                ' below grows it by one.
-                Dim lot(0) As String
-                ReDim Preserve lot(-1)
+                ' An upper bound of -1 gives an empty array. Each append below grows it by one.
+                Dim lots(-1) As String
 
-                If lotBlock1 = "SEE RECORD" Then
-                    seeRecord = lotBlock1
-                    lotBlock1 = ""
+                If lotText = "SEE RECORD" Then
+                    seeRecord = lotText
+                    lotText = ""
 
                     'add lot1 to the lot array
-                    ReDim Preserve lot(lot.Length)
+                    ReDim Preserve lots(lots.Length)
                     ' Adds one empty lot so the storing loops still run once for this row.
-                    lot(lot.Length - 1) = lotBlock1
+                    lots(lots.Length - 1) = lotText
                 Else
-                    If Not String.IsNullOrEmpty(lotBlock1) And (lotBlock1.contains(",") Or lotBlock1.contains("&") Or lotBlock1.contains(" ")) Then
+                    If Not String.IsNullOrEmpty(lotText) And (lotText.Contains(",") Or lotText.Contains("&") Or lotText.Contains(" ")) Then
                         Dim tmpLotArray() As String
 
                         ' Only the first separator found is used, in the order comma, ampersand,
                         ' space. "1, 2 & 3" yields "1" and "2 & 3".
-                        If lotBlock1.contains(",") Then
-                            tmpLotArray = lotBlock1.Split(",")
-                        ElseIf lotBlock1.contains("&") Then
-                            tmpLotArray = lotBlock1.Split("&")
+                        If lotText.Contains(",") Then
+                            tmpLotArray = lotText.Split(",")
+                        ElseIf lotText.Contains("&") Then
+                            tmpLotArray = lotText.Split("&")
                         Else
-                            tmpLotArray = lotBlock1.Split(" ")
+                            tmpLotArray = lotText.Split(" ")
                         End If
 
-                        ' Blank pieces are dropped. If every piece is blank, lot stays empty and
+                        ' Blank pieces are dropped. If every piece is blank, lots stays empty and
                         ' no legal is stored for this row.
                         For Each l In tmpLotArray
                             Dim myLot As String = l.Trim()
                             If Not String.IsNullOrEmpty(myLot) Then
-                                ReDim Preserve lot(lot.Length)
-                                lot(lot.Length - 1) = myLot
+                                ReDim Preserve lots(lots.Length)
+                                lots(lots.Length - 1) = myLot
                             End If
                         Next
                     Else
-                        ReDim Preserve lot(lot.Length)
-                        lot(lot.Length - 1) = lotBlock1
+                        ReDim Preserve lots(lots.Length)
+                        lots(lots.Length - 1) = lotText
                     End If
                 End If
 
-                Dim foundPart As Boolean = False
-
-                If lotBlock2.Contains("-P") Or lotBlock2.Contains("PT") Or lotBlock2.StartsWith("PTS") Then
+                If blockText.Contains("-P") Or blockText.Contains("PT") Or blockText.StartsWith("PTS") Then
                     ' Longer forms go first: "-PT OF" and "-PTS" before "-PT", " PTS OF" before
                     ' " PTS", so no " OF" or "S" is left behind.
-                    lotBlock2 = lotBlock2.Replace("-PT OF", "").Replace("-PTS", "").Replace("-PT", "").Replace("-P", "")
-                    lotBlock2 = lotBlock2.Replace(" PTS OF", "").Replace(" PTS", "").Replace("PTS", "").Replace("PT", "")
-                    lotBlock2 = lotBlock2.Trim()
-                    foundPart = True
-
+                    blockText = blockText.Replace("-PT OF", "").Replace("-PTS", "").Replace("-PT", "").Replace("-P", "")
+                    blockText = blockText.Replace(" PTS OF", "").Replace(" PTS", "").Replace("PTS", "").Replace("PT", "")
+                    blockText = blockText.Trim()
                 End If
 
-                Dim block1(0) As String
-                ReDim Preserve block1(-1)
+                Dim blocks(-1) As String
 
                 ' Ampersands become commas here, so the comma split handles them.
-                lotBlock2 = lotBlock2.Replace("&", ",")
-                If lotBlock2 = "SEE RECORD" Then
-                    seeRecord = lotBlock2
-                    lotBlock2 = ""
+                blockText = blockText.Replace("&", ",")
+                If blockText = "SEE RECORD" Then
+                    seeRecord = blockText
+                    blockText = ""
 
                     'add section to section array
-                    ReDim Preserve block1(block1.Length)
-                    block1(block1.Length - 1) = lotBlock2
+                    ReDim Preserve blocks(blocks.Length)
+                    blocks(blocks.Length - 1) = blockText
                 Else
-                    If Not String.IsNullOrEmpty(lotBlock2) And (lotBlock2.contains(",") Or lotBlock2.contains("-") Or lotBlock2.contains(" ")) Then
+                    If Not String.IsNullOrEmpty(blockText) And (blockText.Contains(",") Or blockText.Contains("-") Or blockText.Contains(" ")) Then
                         Dim tmpblockArray() As String
 
-                        If lotBlock2.contains(",") Then
-                            tmpblockArray = lotBlock2.Split(",")
-                        ElseIf lotBlock2.contains("&") Then
-                            tmpblockArray = lotBlock2.Split("&")
+                        If blockText.Contains(",") Then
+                            tmpblockArray = blockText.Split(",")
+                        ElseIf blockText.Contains("&") Then
+                            tmpblockArray = blockText.Split("&")
                         Else
-                            tmpblockArray = lotBlock2.Split(" ")
+                            tmpblockArray = blockText.Split(" ")
                         End If
 
 
@@ -355,29 +348,29 @@ Partial Module modMain
                                             Dim eB As Integer = Integer.Parse(eBlock)
 
                                             For i As Integer = sB To eB
-                                                ReDim Preserve block1(block1.Length)
-                                                block1(block1.Length - 1) = i.ToString
+                                                ReDim Preserve blocks(blocks.Length)
+                                                blocks(blocks.Length - 1) = i.ToString
                                             Next
                                         Else
-                                            ReDim Preserve block1(block1.Length)
-                                            block1(block1.Length - 1) = myBlock
+                                            ReDim Preserve blocks(blocks.Length)
+                                            blocks(blocks.Length - 1) = myBlock
                                         End If
                                     Else
-                                        ReDim Preserve block1(block1.Length)
-                                        block1(block1.Length - 1) = myBlock
+                                        ReDim Preserve blocks(blocks.Length)
+                                        blocks(blocks.Length - 1) = myBlock
                                     End If
 
                                 Else
-                                    ReDim Preserve block1(block1.Length)
-                                    block1(block1.Length - 1) = myBlock
+                                    ReDim Preserve blocks(blocks.Length)
+                                    blocks(blocks.Length - 1) = myBlock
                                 End If
                             End If
                         Next
 
                     Else
                         'add section to section array
-                        ReDim Preserve block1(block1.Length)
-                        block1(block1.Length - 1) = lotBlock2
+                        ReDim Preserve blocks(blocks.Length)
+                        blocks(blocks.Length - 1) = blockText
                     End If
                 End If
 
@@ -386,12 +379,9 @@ Partial Module modMain
                     section = section.Replace("-PT OF", "").Replace("-PTS", "").Replace("-PT", "").Replace("-P", "")
                     section = section.Replace(" PTS OF", "").Replace(" PTS", "").Replace("PTS", "").Replace("PT", "")
                     section = section.Trim()
-                    foundPart = True
-
                 End If
 
-                Dim tempSec(0) As String
-                ReDim Preserve tempSec(-1)
+                Dim sections(-1) As String
 
                 ' M, ampersand and period become list separators, and "=" becomes a range dash.
                 ' "1=3" becomes "1-3" and expands to 1, 2 and 3. "1M2" becomes "1,2".
@@ -401,9 +391,9 @@ Partial Module modMain
                     section = ""
 
                     'add section to section array
-                    ReDim Preserve tempSec(tempSec.Length)
+                    ReDim Preserve sections(sections.Length)
                     ' Adds one empty section so the storing loops still run.
-                    tempSec(tempSec.Length - 1) = section
+                    sections(sections.Length - 1) = section
                 Else
                     If Not String.IsNullOrEmpty(section) And (section.Contains(",") Or section.Contains("-") Or section.Contains(" ")) Then
                         Dim tmpSection() As String
@@ -429,21 +419,21 @@ Partial Module modMain
                                             Dim tmpValue2 As Integer = Integer.Parse(eSec)
 
                                             For i As Integer = tmpValue1 To tmpValue2
-                                                ReDim Preserve tempSec(tempSec.Length)
-                                                tempSec(tempSec.Length - 1) = i.ToString
+                                                ReDim Preserve sections(sections.Length)
+                                                sections(sections.Length - 1) = i.ToString
                                             Next
                                         Else
-                                            ReDim Preserve tempSec(tempSec.Length)
-                                            tempSec(tempSec.Length - 1) = mySection
+                                            ReDim Preserve sections(sections.Length)
+                                            sections(sections.Length - 1) = mySection
                                         End If
                                     Else
-                                        ReDim Preserve tempSec(tempSec.Length)
-                                        tempSec(tempSec.Length - 1) = mySection
+                                        ReDim Preserve sections(sections.Length)
+                                        sections(sections.Length - 1) = mySection
                                     End If
 
                                 Else
-                                    ReDim Preserve tempSec(tempSec.Length)
-                                    tempSec(tempSec.Length - 1) = mySection
+                                    ReDim Preserve sections(sections.Length)
+                                    sections(sections.Length - 1) = mySection
                                 End If
 
                             End If
@@ -451,8 +441,8 @@ Partial Module modMain
 
                     Else
                         'add section to section array
-                        ReDim Preserve tempSec(tempSec.Length)
-                        tempSec(tempSec.Length - 1) = section
+                        ReDim Preserve sections(sections.Length)
+                        sections(sections.Length - 1) = section
                     End If
                 End If
 
@@ -513,7 +503,7 @@ Partial Module modMain
                 validator.setTwp(twp, conversionLogs, exceptionLog)
                 validator.setRange(GlobalMethods.GetDataField(dataReader, legalRgeField), conversionLogs, exceptionLog)
                 validator.setCustom1(firstTract, conversionLogs, exceptionLog)
-                validator.setCustom2(block, conversionLogs, exceptionLog)
+                validator.setCustom2(unit, conversionLogs, exceptionLog)
                 validator.setCustom3(GlobalMethods.GetDataField(dataReader, legal3Field), conversionLogs, exceptionLog)
                 validator.setNotes(bldg)
                 validator.setNotes(seeRecord)
@@ -523,9 +513,9 @@ Partial Module modMain
                 ' One legal is stored per section × block × lot combination. Sections "1-2", block
                 ' "3" and lots "4,5" give 2 × 1 × 2 = 4 legals. The same validator is reused, so
                 ' values set before the loop apply to every combination.
-                For Each s In tempSec
-                    For Each b In block1
-                        For Each l In lot
+                For Each s In sections
+                    For Each b In blocks
+                        For Each l In lots
                             validator.setLot(l, conversionLogs, exceptionLog)
                             validator.setBlock(b, conversionLogs, exceptionLog)
                             validator.setSection(s, conversionLogs, exceptionLog)
@@ -548,7 +538,7 @@ Partial Module modMain
 
                             legal = validator.Validate
 
-                            ConversionStorage.DataController.legals.StoreLegal(legal)
+                            ConversionStorage.DataController.Legals.StoreLegal(legal)
 
                         Next
                     Next
