@@ -55,10 +55,8 @@ End Class
 
 Public Class Cleaner
     Public Shared Function cleanText(sourceText As String, logs As List(Of Domain.ConversionLog), errorMessageTemplate As Domain.ConversionLog) As String
-        Dim result As String = String.Empty
-
         ' Null input yields an empty string and writes no log entry.
-        If sourceText Is Nothing Then Return result
+        If sourceText Is Nothing Then Return String.Empty
 
         ' \p{C} removes all Unicode "Other" characters (control, format, private-use, surrogate,
         ' unassigned), so "A\tB\r\n" becomes "AB".
@@ -66,24 +64,18 @@ Public Class Cleaner
         If Not sText.Equals(sourceText) Then
             logs.Add(ConversionLogWriter.CreateLogEntry(errorMessageTemplate, "Replaced the control characters", Nothing, sText, sourceText, GlobalMethods.EventType.Data_Correction))
         End If
-        result = sText
-
-        Return result
+        Return sText
 
     End Function
 
     Public Shared Function cleanText(sourceText As String, logEntries As ConversionLogWriter, DocNumber As String) As String
-        Dim result As String = String.Empty
-
-        If sourceText Is Nothing Then Return result
+        If sourceText Is Nothing Then Return String.Empty
 
         Dim sText As String = Regex.Replace(sourceText, "\p{C}+", "")
         If Not sText.Equals(sourceText) Then
             logEntries.LogError(DocNumber, "Replaced the control characters", GlobalMethods.EventType.Invalid_Entry)
         End If
-        result = sText
-
-        Return result
+        Return sText
 
     End Function
 
